@@ -199,7 +199,7 @@ Public Class ConversionSettings
         ' One slider step is 200/360 = 0.56%, so values -1, 0 and 1 skip Modulate entirely.
         ' Grayscale passes -180, which gives 0% and always modulates.
         If Math.Abs(ChromaPct - 100.0) > 1.0 OrElse Math.Abs(HuePct - 100.0) > 1.0 Then
-            Img.Modulate(New Percentage(100), New Percentage(ChromaPct), New Percentage(HuePct))
+            Img.Modulate(New ImageMagick.Percentage(100), New ImageMagick.Percentage(ChromaPct), New ImageMagick.Percentage(HuePct))
             ' The grayscale case is logged by its own line below, not as a saturation value.
             If Not Grayscale AndAlso Log IsNot Nothing Then Log($"  Saturation {Saturation:+#;-#;0}, hue {Hue:+#;-#;0}")
         End If
@@ -301,7 +301,7 @@ Public Class ConversionSettings
         ' Pixel size ("WxH px") or platform preset ("Name (WxH)")
         Dim RatW As Integer = 0, RatH As Integer = 0
         If Sel.EndsWith(" px", StringComparison.OrdinalIgnoreCase) Then
-            Dim D As String() = Sel.Substring(0, Sel.Length - 3).Split(New Char() {"x"c, "X"c}, StringSplitOptions.TrimEntries)
+            Dim D As String() = Sel.Substring(0, Sel.Length - 3).Split(New Char() {"x"c, "X"c}, StringSplitOptions.None)
             If D.Length = 2 Then Integer.TryParse(D(0), RatW) : Integer.TryParse(D(1), RatH)
         Else
             ' Without parentheses the size stays 0x0, and the text falls through to the W:H ratio
@@ -347,7 +347,7 @@ Public Class ConversionSettings
         Dim T As String = If(Text, "").Trim()
         ' Accepts "px" with or without a space before it.
         If T.EndsWith("px", StringComparison.OrdinalIgnoreCase) Then T = T.Substring(0, T.Length - 2).Trim()
-        Dim P As String() = T.Split(New Char() {"x"c, "X"c}, StringSplitOptions.TrimEntries)
+        Dim P As String() = T.Split(New Char() {"x"c, "X"c}, StringSplitOptions.None)
         Return P.Length = 2 AndAlso Integer.TryParse(P(0), W) AndAlso Integer.TryParse(P(1), H) AndAlso W > 0 AndAlso H > 0
     End Function
 
@@ -364,7 +364,7 @@ Public Class ConversionSettings
         Dim C As Integer = Selection.LastIndexOf(")"c)
         If O >= 0 AndAlso C > O Then
             ' LastIndexOf makes a name containing earlier parentheses use the last group.
-            Dim P As String() = Selection.Substring(O + 1, C - O - 1).Trim().Split(New Char() {"x"c, "X"c}, StringSplitOptions.TrimEntries)
+            Dim P As String() = Selection.Substring(O + 1, C - O - 1).Trim().Split(New Char() {"x"c, "X"c}, StringSplitOptions.None)
             If P.Length = 2 Then Integer.TryParse(P(0).Trim(), TargetW) : Integer.TryParse(P(1).Trim(), TargetH)
         End If
     End Sub

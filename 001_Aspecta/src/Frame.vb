@@ -620,7 +620,7 @@ Public Class Frame
 
                 ' Convert to Bitmap for the preview picture box
                 Dim OldBitmap As Bitmap = TargetBitmap
-                TargetBitmap = TempImage.ToBitmap()
+                TargetBitmap = New Bitmap(New System.IO.MemoryStream(TempImage.ToByteArray(MagickFormat.Png)))
 
                 ' Size the drop zone to fit the preview image
                 Dim ImageWidth = TargetBitmap.Width
@@ -1122,7 +1122,7 @@ Public Class Frame
                 ' Example: "1280 x 720 px" becomes "1280 x 720", which splits on the x into 1280
                 ' and 720. Ratios such as "16:9" contain no " x " and keep 0, so they are always
                 ' listed.
-                Dim Parts = Entry.Replace(" px", "").Trim().Split({"x"c, "X"c}, StringSplitOptions.TrimEntries)
+                Dim Parts = Entry.Replace(" px", "").Trim().Split({"x"c, "X"c}, StringSplitOptions.None)
                 If Parts.Length = 2 Then
                     Integer.TryParse(Parts(0).Trim(), ExpectedWidth)
                     Integer.TryParse(Parts(1).Trim(), ExpectedHeight)

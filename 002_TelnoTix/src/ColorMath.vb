@@ -206,7 +206,7 @@ Friend Module ColorMath
         Return 1.055 * x ^ (1 / 2.4) - 0.055
     End Function
 
-    Friend Function RgbToLch(ByVal c As Color) As (Double, Double, Double)
+    Friend Function RgbToLch(ByVal c As Color) As (L As Double, C As Double, H As Double)
         Dim xyz = RgbToXyz(c)
         Dim lab = XyzToLab(xyz.Item1, xyz.Item2, xyz.Item3)
         Dim chroma As Double = Math.Sqrt(lab.Item2 * lab.Item2 + lab.Item3 * lab.Item3)

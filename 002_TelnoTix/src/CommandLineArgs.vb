@@ -2,7 +2,8 @@ Imports System.Text
 
 ''' <summary>
 ''' Parses command-line arguments of the form -Key=Value. A double dash (--Key) is treated
-''' the same as a single dash, and Windows-style slashes (/Key) are parsed in the same way.
+''' the same as a single dash, and Windows-style slashes (/Key) are parsed in the same way
+''' where "/" is not the directory separator.
 ''' Takes an array of strings, typically Environment.GetCommandLineArgs(). Keys may be
 ''' duplicated, and the last one found wins. Key names are matched without regard to case,
 ''' and quoted values are dequoted. Arguments that start with neither a dash nor a slash are
@@ -17,8 +18,9 @@ Public Class CommandLineArgs
 
         ' Process each argument and load into our list
         For Each Arg As String In Args
-            ' A leading slash always marks a switch, even when the argument is a path.
-            If Arg.StartsWith("-") OrElse Arg.StartsWith("/") Then
+            ' A leading slash marks a switch only where "/" is not the directory separator; on
+            ' Unix it starts an absolute path.
+            If Arg.StartsWith("-") OrElse (Arg.StartsWith("/") AndAlso IO.Path.DirectorySeparatorChar <> "/"c) Then
                 ' We have a dashed command, check for equals sign for variable
                 Dim Key As String = Arg.Substring(1)
                 ' Only one extra dash is removed: --Out=x becomes Out=x, but ---Out=x keeps -Out

@@ -34,7 +34,8 @@ Public NotInheritable Class Credentials
             ' .cred is therefore replaced whole or left as it was.
             Dim Temp As String = FilePath & ".part"
             File.WriteAllBytes(Temp, Encrypted)
-            File.Move(Temp, FilePath, True)
+            File.Delete(FilePath)
+            File.Move(Temp, FilePath)
             Return True
         Catch SomeEx As Exception
             Return False

@@ -3,7 +3,7 @@
 ''' each section kept as wide as the column.
 ''' </summary>
 <System.ComponentModel.DesignerCategory("Code")>
-<System.ComponentModel.DefaultEvent(NameOf(SectionToggled))>
+<System.ComponentModel.DefaultEvent(NameOf(FoldBox.SectionToggled))>
 Partial Public Class FoldBox
     Inherits System.Windows.Forms.UserControl
 

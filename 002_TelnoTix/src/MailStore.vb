@@ -31,7 +31,7 @@ Public NotInheritable Class MailStore
         End If
         Using Sha As SHA256 = SHA256.Create()
             Dim Raw() As Byte = Sha.ComputeHash(Encoding.UTF8.GetBytes(Basis))
-            Return Convert.ToHexString(Raw).ToLowerInvariant()
+            Return BitConverter.ToString(Raw).Replace("-", "").ToLowerInvariant()
         End Using
     End Function
 
@@ -43,7 +43,7 @@ Public NotInheritable Class MailStore
         Dim Box As String = Folder(Basket)
         ' Drafts and Outbox stay flat; other baskets file under year and month folders.
         Dim Sub_ As String = If(Basket = MailBasket.Drafts OrElse Basket = MailBasket.Outbox,
-            "", IO.Path.Combine(Came.ToString("yyyy"), Came.ToString("MM")))
+            "", System.IO.Path.Combine(Came.ToString("yyyy"), Came.ToString("MM")))
         Dim Stamp As String = Came.ToString("yyyy-MM-dd HHmm")
         Dim Tag As String = "[" & Left_(Print, PrintInName) & "]"
         Dim Who As String = Safe(Left_(If(Summary.FromName <> "", Summary.FromName, Summary.FromAddress), LongestFrom))
@@ -52,17 +52,17 @@ Public NotInheritable Class MailStore
         ' Tries shorter names until Root plus the name fits in 240 characters: first dropping the
         ' subject, then the sender too.
         For Each Attempt As String In New String() {Join_(Stamp, Who, What, Tag), Join_(Stamp, Who, "", Tag), Join_(Stamp, "", "", Tag)}
-            Dim Base As String = IO.Path.Combine(Box, Sub_, Left_(Attempt, LongestBase) & Suffix)
+            Dim Base As String = System.IO.Path.Combine(Box, Sub_, Left_(Attempt, LongestBase) & Suffix)
             Dim Long_ As String
             Try
-                Long_ = IO.Path.Combine(Root, Base)
+                Long_ = System.IO.Path.Combine(Root, Base)
             Catch ex As Exception
                 Continue For
             End Try
             If Long_.Length <= LongestPath Then Return Base
         Next
         ' Last resort: no year and month folders, and the length is not checked.
-        Return IO.Path.Combine(Box, Stamp & " " & Tag & Suffix)
+        Return System.IO.Path.Combine(Box, Stamp & " " & Tag & Suffix)
     End Function
 
     Public Shared Function Folder(Basket As MailBasket) As String
@@ -83,17 +83,17 @@ Public NotInheritable Class MailStore
             Return Answer
         End If
         Dim Base As String = Named(Root, Summary, Print, Basket)
-        Dim Full As String = IO.Path.Combine(Root, Base)
+        Dim Full As String = System.IO.Path.Combine(Root, Base)
         Dim Part As String = Full & PartSuffix
         Try
-            IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(Full))
+            System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName(Full))
             ' An existing file counts as done: Fill is never called and the stored copy is
             ' described instead.
-            If IO.File.Exists(Full) Then
+            If System.IO.File.Exists(Full) Then
                 Answer.Ok = True
                 Answer.Already = True
                 Answer.RelativePath = Base
-                Answer.Bytes = New IO.FileInfo(Full).Length
+                Answer.Bytes = New System.IO.FileInfo(Full).Length
                 Answer.Sha = Hashed(Full)
                 Described(Full, Answer)
                 Return Answer
@@ -123,7 +123,7 @@ Public NotInheritable Class MailStore
                 Return Answer
             End If
 
-            Dim Info As New IO.FileInfo(Part)
+            Dim Info As New System.IO.FileInfo(Part)
             If Info.Length <> Count Then
                 Scrapped(Part)
                 Answer.Trouble = $"Wrote {Count} bytes but the file holds {Info.Length}."
@@ -161,13 +161,13 @@ Public NotInheritable Class MailStore
                 ' An IOException from the move is taken to mean Full now exists, so the part is
                 ' dropped and the existing file is reported as already stored; if Full is absent,
                 ' the FileInfo read throws into the outer catch.
-                IO.File.Move(Part, Full)
+                System.IO.File.Move(Part, Full)
             Catch ex As IOException
                 Scrapped(Part)
                 Answer.Ok = True
                 Answer.Already = True
                 Answer.RelativePath = Base
-                Answer.Bytes = New IO.FileInfo(Full).Length
+                Answer.Bytes = New System.IO.FileInfo(Full).Length
                 Answer.Sha = Hashed(Full)
                 Described(Full, Answer)
                 Return Answer
@@ -270,14 +270,14 @@ Public NotInheritable Class MailStore
                 X.Append(Ch)
             End If
         Next
-        Return Net.WebUtility.HtmlDecode(X.ToString()).Trim()
+        Return System.Net.WebUtility.HtmlDecode(X.ToString()).Trim()
     End Function
 
     Public Shared Function Hashed(FullPath As String) As String
         Try
             Using Source As New FileStream(FullPath, FileMode.Open, FileAccess.Read, FileShare.Read)
                 Using Sha As SHA256 = SHA256.Create()
-                    Return Convert.ToHexString(Sha.ComputeHash(Source)).ToLowerInvariant()
+                    Return BitConverter.ToString(Sha.ComputeHash(Source)).Replace("-", "").ToLowerInvariant()
                 End Using
             End Using
         Catch ex As Exception
@@ -292,10 +292,10 @@ Public NotInheritable Class MailStore
     Public Shared Function Tidy(Root As String) As Integer
         Dim Count As Integer = 0
         Try
-            If Not IO.Directory.Exists(Root) Then Return 0
-            For Each Part As String In IO.Directory.EnumerateFiles(Root, "*.part", IO.SearchOption.AllDirectories)
+            If Not System.IO.Directory.Exists(Root) Then Return 0
+            For Each Part As String In System.IO.Directory.EnumerateFiles(Root, "*.part", System.IO.SearchOption.AllDirectories)
                 Try
-                    IO.File.Delete(Part)
+                    System.IO.File.Delete(Part)
                     Count += 1
                 Catch ex As Exception
                 End Try
@@ -310,7 +310,7 @@ Public NotInheritable Class MailStore
     ''' </summary>
     Private Shared Sub Scrapped(Part As String)
         Try
-            If IO.File.Exists(Part) Then IO.File.Delete(Part)
+            If System.IO.File.Exists(Part) Then System.IO.File.Delete(Part)
         Catch ex As Exception
         End Try
     End Sub
@@ -332,7 +332,7 @@ Public NotInheritable Class MailStore
     End Function
 
     Private Shared Function Safe(Value As String) As String
-        Dim Banned() As Char = IO.Path.GetInvalidFileNameChars()
+        Dim Banned() As Char = System.IO.Path.GetInvalidFileNameChars()
         Dim X As New StringBuilder()
         For Each Ch As Char In If(Value, "")
             ' Characters invalid in file names and control characters become spaces, and runs of

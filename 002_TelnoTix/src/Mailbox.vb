@@ -66,13 +66,13 @@ Public Class Mailbox
     Public Shared Function Make(ByVal FolderPath As String, ByVal Known As MailAccount) As Mailbox
         Try
             If Known Is Nothing Then Return Nothing
-            IO.Directory.CreateDirectory(FolderPath)
+            System.IO.Directory.CreateDirectory(FolderPath)
 
             If Known.Id = "" Then Known.Id = MailAccount.Fresh()
             If Known.Machine = "" Then Known.Machine = Environment.MachineName
             If Known.Save() = False Then Return Nothing
             For Each Folder As String In {"Messages", "Sent", "Drafts", "Outbox"}
-                IO.Directory.CreateDirectory(IO.Path.Combine(FolderPath, Folder))
+                System.IO.Directory.CreateDirectory(System.IO.Path.Combine(FolderPath, Folder))
             Next
 
             Return Mailbox.Open(FolderPath)
@@ -105,7 +105,7 @@ Public Class Mailbox
         Return Summary.Print
     End Function
 
-    Public Function Keep(ByVal Summary As MailSummary, ByVal Fill As Func(Of IO.Stream, Long)) As StoreResult
+    Public Function Keep(ByVal Summary As MailSummary, ByVal Fill As Func(Of System.IO.Stream, Long)) As StoreResult
         If Summary Is Nothing Then Return New StoreResult With {.Trouble = "No message."}
         If Summary.Print = "" Then Summary.Print = MailStore.Printed(Summary)
         If Summary.Received = Nothing Then Summary.Received = DateTime.Now
@@ -135,9 +135,9 @@ Public Class Mailbox
             Dim Row As MailRow = Me.Index.Row(Print)
             If Row Is Nothing OrElse Row.Path = "" Then Return ""
 
-            Dim FullPath As String = IO.Path.Combine(Me.Root, Row.Path)
+            Dim FullPath As String = System.IO.Path.Combine(Me.Root, Row.Path)
             ' A row whose file has gone is reported through Lost and yields "".
-            If IO.File.Exists(FullPath) = False Then
+            If System.IO.File.Exists(FullPath) = False Then
                 Me.Index.Lost(Print)
                 Return ""
             End If
@@ -172,7 +172,7 @@ Public Class Mailbox
 
     Public ReadOnly Property JournalPath As String
         Get
-            Return IO.Path.Combine(Me.Root, "Zenratro Mailbox.flags")
+            Return System.IO.Path.Combine(Me.Root, "Zenratro Mailbox.flags")
         End Get
     End Property
 
@@ -181,7 +181,7 @@ Public Class Mailbox
             ' One line per change, e.g. marking Read gives "Print<TAB>flag<TAB>1=1". The journal
             ' is only appended to, and a failed append is dropped silently.
             If Print = "" Then Return
-            IO.File.AppendAllText(Me.JournalPath, Print & vbTab & Kind & vbTab & Value & vbCrLf, System.Text.Encoding.UTF8)
+            System.IO.File.AppendAllText(Me.JournalPath, Print & vbTab & Kind & vbTab & Value & vbCrLf, System.Text.Encoding.UTF8)
         Catch ex As Exception
         End Try
     End Sub
@@ -197,10 +197,10 @@ Public Class Mailbox
             Me.Index.Run("DELETE FROM Words")
 
             For Each Basket As MailBasket In {MailBasket.Inbox, MailBasket.Sent, MailBasket.Drafts, MailBasket.Outbox, MailBasket.Deleted}
-                Dim Dir As String = IO.Path.Combine(Me.Root, MailStore.Folder(Basket))
-                If IO.Directory.Exists(Dir) = False Then Continue For
+                Dim Dir As String = System.IO.Path.Combine(Me.Root, MailStore.Folder(Basket))
+                If System.IO.Directory.Exists(Dir) = False Then Continue For
                 ' Subfolders are searched, and a missing basket folder is skipped.
-                For Each FullPath As String In IO.Directory.EnumerateFiles(Dir, "*.eml", IO.SearchOption.AllDirectories)
+                For Each FullPath As String In System.IO.Directory.EnumerateFiles(Dir, "*.eml", System.IO.SearchOption.AllDirectories)
                     If Me.Adopted(FullPath, Basket) Then Added += 1
                 Next
             Next
@@ -214,12 +214,12 @@ Public Class Mailbox
     Public Function Adopted(ByVal FullPath As String, ByVal Basket As MailBasket) As Boolean
         Try
             Dim Mime As MimeMessage
-            Using Reader As New IO.FileStream(FullPath, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
+            Using Reader As New System.IO.FileStream(FullPath, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.Read)
                 Mime = MimeMessage.Load(Reader)
             End Using
             If Mime Is Nothing Then Return False
 
-            Dim File As New IO.FileInfo(FullPath)
+            Dim File As New System.IO.FileInfo(FullPath)
             Dim From As MailboxAddress = Mime.From.Mailboxes.FirstOrDefault()
             Dim Summary As New MailSummary With {
                 .MessageId = (Mime.MessageId & "").Trim().Trim("<"c, ">"c),
@@ -245,7 +245,7 @@ Public Class Mailbox
             Summary.Print = MailStore.Printed(Summary)
 
             ' Example: Root "C:\Box" and "C:\Box\Messages\a.eml" give "Messages\a.eml".
-            Dim Rel As String = FullPath.Substring(Me.Root.Length).TrimStart(IO.Path.DirectorySeparatorChar)
+            Dim Rel As String = FullPath.Substring(Me.Root.Length).TrimStart(System.IO.Path.DirectorySeparatorChar)
             ' The thread key is the Message-Id without angle brackets, lowercased.
             Dim Upper As String = (Mime.MessageId & "").Trim().Trim("<"c, ">"c).ToLowerInvariant()
             Me.Index.Remember(Summary, Rel, True, MailStore.Hashed(FullPath), Upper)
@@ -260,8 +260,8 @@ Public Class Mailbox
 
     Private Sub Replayed()
         Try
-            If IO.File.Exists(Me.JournalPath) = False Then Return
-            For Each Raw As String In IO.File.ReadAllLines(Me.JournalPath, System.Text.Encoding.UTF8)
+            If System.IO.File.Exists(Me.JournalPath) = False Then Return
+            For Each Raw As String In System.IO.File.ReadAllLines(Me.JournalPath, System.Text.Encoding.UTF8)
                 ' Lines without exactly three tab-separated parts, unknown kinds and unparsable
                 ' values are skipped. Lines apply in file order, so the last change wins.
                 Dim Parts As String() = Raw.Split(ControlChars.Tab)

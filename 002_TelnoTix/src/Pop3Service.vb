@@ -277,7 +277,7 @@ Public Class Pop3Service
         Next
         ' Entities are decoded only after the tags are gone, so an escaped "&lt;b&gt;" stays
         ' in the text as "<b>".
-        Return Net.WebUtility.HtmlDecode(Out.ToString()).Trim()
+        Return System.Net.WebUtility.HtmlDecode(Out.ToString()).Trim()
     End Function
 
 End Class

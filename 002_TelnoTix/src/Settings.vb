@@ -158,6 +158,7 @@ Public Class Settings
         If Not _file.Exists Then
             Using _file.Create()
             End Using
+            _file.Refresh()
             _file.Attributes = GetPostSaveAttributes(GetDefaultAttributesForNewFile())
             Return
         End If

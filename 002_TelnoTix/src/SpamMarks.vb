@@ -199,7 +199,7 @@ Public Class SpamMarks
             ' A failure while reading one kind leaves it empty or partly filled and does not
             ' stop the other kinds.
             Try
-                For Each Value In Store.GetValue(SectionName, KeyFor(Kind), "").Split(";"c, StringSplitOptions.None)
+                For Each Value In Store.GetValue(SectionName, KeyFor(Kind), "").Split({";"c}, StringSplitOptions.None)
                     If Value.Trim().Length > 0 Then Kept(Kind).Add(Value.Trim())
                 Next
             Catch

@@ -308,7 +308,8 @@ Public NotInheritable Class VideoConvert
         ' progress and no kept subtitle is mapped.
         If Run(Arguments(Source, Options, Told, Wanted, WorkOn), If(Told Is Nothing, 0, Told.Seconds), Progress, Cancel) AndAlso IO.File.Exists(WorkOn) Then
             Try
-                IO.File.Move(WorkOn, Options.Target, True)
+                IO.File.Delete(Options.Target)
+                IO.File.Move(WorkOn, Options.Target)
                 Return True
             Catch ex As Exception
             End Try
@@ -411,7 +412,8 @@ Public NotInheritable Class VideoConvert
         ' No -progress is passed, so Run only waits for the end and reports no percentage.
         If Run("-y -hide_banner -nostdin -i """ & Source & """ -map 0:" & Stream.Index & " -loglevel error """ & WorkOn & """", 0, Nothing, Nothing) AndAlso IO.File.Exists(WorkOn) Then
             Try
-                IO.File.Move(WorkOn, Target, True)
+                IO.File.Delete(Target)
+                IO.File.Move(WorkOn, Target)
                 Return True
             Catch ex As Exception
             End Try

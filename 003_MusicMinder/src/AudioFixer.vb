@@ -302,7 +302,8 @@ Public Class AudioFixer
         ' The date is read before the Move replaces the file.
         Dim Stamp = IO.File.GetLastWriteTime(FullPath)
 
-        IO.File.Move(TempPath, FullPath, True)
+        IO.File.Delete(FullPath)
+        IO.File.Move(TempPath, FullPath)
 
         If PreserveDates Then IO.File.SetLastWriteTime(FullPath, Stamp)
 

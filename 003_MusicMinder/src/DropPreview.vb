@@ -64,7 +64,7 @@ Public Module DropPreview
                         OrderBy(Function(ByVal D As IO.DirectoryInfo) D.Name, StringComparer.OrdinalIgnoreCase)
                     ' Links and junctions are not followed, so a looping link cannot refill the
                     ' queue and the search stays inside the real tree.
-                    If Sub1.LinkTarget Is Nothing Then Queue.Enqueue(Sub1.FullName)
+                    If (Sub1.Attributes And IO.FileAttributes.ReparsePoint) = 0 Then Queue.Enqueue(Sub1.FullName)
                 Next
             Catch Ex As Exception
                 ' Unreadable folder — keep looking.
@@ -124,7 +124,7 @@ Public Module DropPreview
             If SHGetStockIconInfo(SIID_FOLDER, SHGSI_ICONLOCATION, Info) <> 0 Then
                 Return Nothing
             End If
-            Using Extracted As Icon = Icon.ExtractIcon(Info.szPath, Info.iIcon, Size)
+            Using Extracted As Icon = New Icon(Icon.ExtractAssociatedIcon(Info.szPath), Size, Size)
                 If Extracted Is Nothing Then Return Nothing
                 ' ToBitmap copies the pixels, so the extracted icon can be disposed.
                 Return Extracted.ToBitmap()

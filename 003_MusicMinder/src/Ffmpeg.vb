@@ -103,9 +103,8 @@ Public Class Ffmpeg
         If WorkingDirectory IsNot Nothing Then
             Start.WorkingDirectory = WorkingDirectory
         End If
-        For Each Arg As String In Args
-            Start.ArgumentList.Add(Arg)
-        Next
+        ' Each argument is quoted the way the Windows command line splits it again.
+        Start.Arguments = String.Join(" ", Args.Select(Function(Arg) """" & Regex.Replace(Regex.Replace(Arg, "(\\*)""", "$1$1\"""), "(\\+)$", "$1$1") & """"))
 
         Dim Log As New StringBuilder
         Using Process As Process = Process.Start(Start)
@@ -128,13 +127,13 @@ Public Class Ffmpeg
 
             Using Token.Register(Sub()
                                      Try
-                                         Process.Kill(True)
+                                         Process.Kill()
                                      Catch
                                      End Try
                                  End Sub)
                 If Not Process.WaitForExit(TimeoutMs) Then
                     Try
-                        Process.Kill(True)
+                        Process.Kill()
                     Catch
                     End Try
                     Process.WaitForExit()
@@ -157,7 +156,7 @@ Public Class Ffmpeg
         Yield (RememberedPath, "chosen")
         Yield (IO.Path.Combine(DownloadFolder, "ffmpeg.exe"), "downloaded")
         Dim PathVariable As String = If(Environment.GetEnvironmentVariable("PATH"), "")
-        For Each Dir As String In PathVariable.Split(";"c, StringSplitOptions.RemoveEmptyEntries)
+        For Each Dir As String In PathVariable.Split({";"c}, StringSplitOptions.RemoveEmptyEntries)
             Yield (IO.Path.Combine(Dir.Trim(), "ffmpeg.exe"), "on PATH")
         Next
         Dim ProgramFiles As String = Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles)
@@ -192,7 +191,7 @@ Public Class Ffmpeg
                 Using Response As HttpResponseMessage = Await Client.GetAsync(EssentialsUrl, HttpCompletionOption.ResponseHeadersRead, Token)
                     Response.EnsureSuccessStatusCode()
                     Dim Total As Long = If(Response.Content.Headers.ContentLength, 0)
-                    Using Feed As IO.Stream = Await Response.Content.ReadAsStreamAsync(Token)
+                    Using Feed As IO.Stream = Await Response.Content.ReadAsStreamAsync()
                         Using File As New IO.FileStream(ZipPath, IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.None)
                             Dim Buffer(262143) As Byte
                             Dim Read As Long = 0
@@ -234,12 +233,14 @@ Public Class Ffmpeg
             For Each Wanted As String In {"ffmpeg.exe", "ffprobe.exe"}
                 Dim Source As String = IO.Path.Combine(RunnerFolder, Wanted)
                 If IO.File.Exists(Source) Then
-                    IO.File.Move(Source, IO.Path.Combine(DownloadFolder, Wanted), True)
+                    IO.File.Delete(IO.Path.Combine(DownloadFolder, Wanted))
+                    IO.File.Move(Source, IO.Path.Combine(DownloadFolder, Wanted))
                 End If
             Next
             ' … and the license to keep the legal up to date.
             For Each License As String In IO.Directory.GetFiles(Staging, "LICENSE*", IO.SearchOption.AllDirectories).Take(1)
-                IO.File.Move(License, IO.Path.Combine(DownloadFolder, IO.Path.GetFileName(License)), True)
+                IO.File.Delete(IO.Path.Combine(DownloadFolder, IO.Path.GetFileName(License)))
+                IO.File.Move(License, IO.Path.Combine(DownloadFolder, IO.Path.GetFileName(License)))
             Next
 
         ' Let's check it and hand it back.

@@ -231,7 +231,7 @@ Public Class Frame
         StripSilenceBox.Checked = Options.StripSilence
         ' The slider counts tenths of a second. A stored 0.5 s becomes 5, and anything past the
         ' slider's range is clamped, so 7 s shows as 30, which is 3.0 s.
-        TailPadSlider.Value = Math.Clamp(CInt(Options.TailPad * 10), TailPadSlider.Minimum, TailPadSlider.Maximum)
+        TailPadSlider.Value = Math.Max(TailPadSlider.Minimum, Math.Min(TailPadSlider.Maximum, CInt(Options.TailPad * 10)))
         ShowTailPad()
         FoldMonoBox.Checked = Options.FoldMono
         GradeQualityBox.Checked = Options.GradeQuality
