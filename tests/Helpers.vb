@@ -1,0 +1,44 @@
+''' <summary>Runs the built programs as a user does, and makes scratch folders.</summary>
+Public Module Helpers
+
+    ''' <summary>A new empty folder under the temp folder.</summary>
+    Public Function ScratchFolder() As String
+        Dim Folder As String = Path.Combine(Path.GetTempPath(), "zenratro-tests", Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Folder)
+        Return Folder
+    End Function
+
+    ''' <summary>The stubs folder of the repository.</summary>
+    Public Function StubsFolder() As String
+        Dim Dir As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        While Not Directory.Exists(Path.Combine(Dir.FullName, "stubs"))
+            Dir = Dir.Parent
+        End While
+        Return Path.Combine(Dir.FullName, "stubs")
+    End Function
+
+    ''' <summary>Runs a program (a managed .exe through Mono where it is not Windows) and returns its exit code and output.</summary>
+    Public Function RunProgram(Exe As String, Arguments As String, WorkingDirectory As String) As (Code As Integer, Output As String)
+        Dim OnWindows As Boolean = Environment.OSVersion.Platform = PlatformID.Win32NT
+        Dim Start As New ProcessStartInfo(If(OnWindows, Exe, "mono"), If(OnWindows, "", """" & Exe & """ ") & Arguments) With {
+            .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True, .WorkingDirectory = WorkingDirectory}
+        Start.EnvironmentVariables("MAGICK_CONFIGURE_PATH") = StubsFolder()
+        Start.EnvironmentVariables("FONTCONFIG_FILE") = "/etc/fonts/fonts.conf"
+        Using P As Process = Process.Start(Start)
+            Dim ErrorText = P.StandardError.ReadToEndAsync()
+            Dim Output As String = P.StandardOutput.ReadToEnd()
+            P.WaitForExit()
+            Return (P.ExitCode, Output & ErrorText.Result)
+        End Using
+    End Function
+
+    ''' <summary>Runs Debian's ffmpeg, quietly, and fails the test when it fails.</summary>
+    Public Sub MakeWithFfmpeg(Arguments As String)
+        Using P As Process = Process.Start(New ProcessStartInfo("ffmpeg", "-y -hide_banner -loglevel error " & Arguments) With {.UseShellExecute = False, .RedirectStandardError = True})
+            Dim Errors As String = P.StandardError.ReadToEnd()
+            P.WaitForExit()
+            Assert.True(P.ExitCode = 0, Errors)
+        End Using
+    End Sub
+
+End Module
