@@ -90,7 +90,7 @@ Public Class Ffmpeg
 
     ' Run an executable to completion, capturing what comes out of each end of it.  Takes the arguments as a list.  Returns what the program wrote 
     ' (error output first).
-    Private Shared Function RunRaw(ExePath As String, Args As IEnumerable(Of String), WorkingDirectory As String, Token As Threading.CancellationToken,
+    Friend Shared Function RunRaw(ExePath As String, Args As IEnumerable(Of String), WorkingDirectory As String, Token As Threading.CancellationToken,
                                    TimeoutMs As Integer, Optional ByRef ExitCode As Integer = 0) As String
 
         Dim Start As New ProcessStartInfo(ExePath) With {

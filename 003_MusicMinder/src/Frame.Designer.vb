@@ -574,9 +574,9 @@ Partial Class Frame
         Controls.Add(StartButton)
         Controls.Add(CancelButton_)
         Controls.Add(OpenLogButton)
+        Controls.Add(LocateButton)
         Controls.Add(TotalProgress)
         Controls.Add(StatusLabel)
-        Controls.Add(LocateButton)
         Controls.Add(AboutButton)
         MinimumSize = New Size(820, 720)
         Name = "Frame"

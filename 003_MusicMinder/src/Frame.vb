@@ -145,10 +145,9 @@ Public Class Frame
     Private Sub BrowseButton_Click(sender As Object, e As EventArgs) Handles BrowseButton.Click
         Using Dialog As New FolderBrowserDialog
             Dialog.Description = "Choose an album, an artist, or the whole library"
-            Dialog.UseDescriptionForTitle = True
             Dialog.ShowNewFolderButton = False
             Dim LastFolder = Registry.Value("LastFolder")
-            If IO.Directory.Exists(LastFolder) Then Dialog.InitialDirectory = LastFolder
+            If IO.Directory.Exists(LastFolder) Then Dialog.SelectedPath = LastFolder
             If Dialog.ShowDialog(Me) = DialogResult.OK Then SetFolders({Dialog.SelectedPath})
         End Using
     End Sub

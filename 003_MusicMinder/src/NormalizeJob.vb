@@ -164,7 +164,7 @@ Public Class NormalizeJob
             Dim Looks As List(Of TrackLook) = Nothing
             ' Tracks are read only when the grade or the skip check needs them. Otherwise Looks
             ' stays Nothing.
-            If Options.GradeQuality OrElse (Options.Action = TagAction.AddTags AndAlso Options.SkipTagged) Then
+            If Options.GradeQuality OrElse (Options.Action = TagAction.Normalize AndAlso Options.SkipTagged) Then
                 Looks = LookAt(Album)
             End If
 
@@ -172,14 +172,14 @@ Public Class NormalizeJob
             ' tag-removing albums are graded too.
             Dim QualityNote = If(Options.GradeQuality, GradeAlbum(Album, Looks), Nothing)
 
-            If Options.Action <> TagAction.AddTags Then
+            If Options.Action <> TagAction.Normalize Then
                 ' Not adding tags: either rsgain removes them, or the audio and
                 ' credit fixes alone decide the album's outcome.
                 Dim Result As New AlbumResult With {.Album = Album, .Elapsed = TimeSpan.Zero,
                                                     .Quality = QualityNote, .CreditsFixed = CreditsFixed}
                 If Fixes IsNot Nothing Then Result.Fixes.AddRange(Fixes)
 
-                ' Any action other than AddTags or RemoveTags lands in the Else, where no rsgain
+                ' Any action other than Normalize or RemoveTags lands in the Else, where no rsgain
                 ' call is made.
                 If Options.Action = TagAction.RemoveTags Then
                     WriteLog("REMOVE TAGS: " & Album.Folder)
