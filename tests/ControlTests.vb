@@ -72,11 +72,7 @@ Public Class ControlTests
         Environment.SetEnvironmentVariable(UpdateChecker.ListingSetting, Nothing)
         Assert.False(UpdateChecker.CheckAndInstall("Aspecta", "1.0.0", Nothing).Result)
 
-        Dim Port As Integer
-        Dim Probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
-        Probe.Start()
-        Port = CType(Probe.LocalEndpoint, IPEndPoint).Port
-        Probe.Stop()
+        Dim Port As Integer = FreePort()
         Using Listener As New HttpListener
             Listener.Prefixes.Add($"http://127.0.0.1:{Port}/")
             Listener.Start()

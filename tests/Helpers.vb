@@ -32,6 +32,19 @@ Public Module Helpers
         End Using
     End Function
 
+    ''' <summary>A free port on 127.0.0.1.</summary>
+    Public Function FreePort() As Integer
+        Dim Probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        Probe.Start()
+        FreePort = CType(Probe.LocalEndpoint, Net.IPEndPoint).Port
+        Probe.Stop()
+    End Function
+
+    ''' <summary>The built rsgain stand-in.</summary>
+    Public Function RsGainStandIn() As String
+        Return Path.Combine(StubsFolder(), "rsgain", "bin", "Debug", "net48", "rsgain.exe")
+    End Function
+
     ''' <summary>Runs Debian's ffmpeg, quietly, and fails the test when it fails.</summary>
     Public Sub MakeWithFfmpeg(Arguments As String)
         Using P As Process = Process.Start(New ProcessStartInfo("ffmpeg", "-y -hide_banner -loglevel error " & Arguments) With {.UseShellExecute = False, .RedirectStandardError = True})
@@ -42,3 +55,16 @@ Public Module Helpers
     End Sub
 
 End Module
+
+''' <summary>Keeps every update a job reports, in order, as it reports them.</summary>
+Public Class Recorder(Of T)
+    Implements IProgress(Of T)
+
+    Public ReadOnly Updates As New List(Of T)
+
+    Public Sub Report(Value As T) Implements IProgress(Of T).Report
+        SyncLock Updates
+            Updates.Add(Value)
+        End SyncLock
+    End Sub
+End Class

@@ -10,6 +10,7 @@ Public Class Ffmpeg
     Public ReadOnly Property Version As String
     Public ReadOnly Property Source As String   ' "chosen", "downloaded", "installed", "on PATH"
 
+    ' The environment variable MUSICMINDER_FFMPEG_URL points the download elsewhere.
     Private Const EssentialsUrl As String =
         "https://www.gyan.dev/ffmpeg/builds/ffmpeg-release-essentials.zip"
 
@@ -188,7 +189,7 @@ Public Class Ffmpeg
 
             Using Client As New HttpClient With {.Timeout = TimeSpan.FromMinutes(10)}
                 Client.DefaultRequestHeaders.UserAgent.ParseAdd("MusicMinder/1.0")
-                Using Response As HttpResponseMessage = Await Client.GetAsync(EssentialsUrl, HttpCompletionOption.ResponseHeadersRead, Token)
+                Using Response As HttpResponseMessage = Await Client.GetAsync(If(Environment.GetEnvironmentVariable("MUSICMINDER_FFMPEG_URL"), EssentialsUrl), HttpCompletionOption.ResponseHeadersRead, Token)
                     Response.EnsureSuccessStatusCode()
                     Dim Total As Long = If(Response.Content.Headers.ContentLength, 0)
                     Using Feed As IO.Stream = Await Response.Content.ReadAsStreamAsync()

@@ -11,7 +11,8 @@ Imports TelnoTix
 Public Class RsGainUpdater
 
     ''' <summary>
-    ''' The GitHub release endpoint that reports the latest version and where to download it
+    ''' The GitHub release endpoint that reports the latest version and where to download it; the
+    ''' environment variable MUSICMINDER_RSGAIN_RELEASES points the check elsewhere
     ''' </summary>
     Private Const LatestRelease As String = "https://api.github.com/repos/complexlogic/rsgain/releases/latest"
 
@@ -58,7 +59,7 @@ Public Class RsGainUpdater
             Using Http As New HttpClient With {.Timeout = TimeSpan.FromSeconds(20)}
                 Http.DefaultRequestHeaders.UserAgent.ParseAdd("MusicMinder/1.0 (+https://github.com/complexlogic/rsgain)")
 
-                Dim Json As String = Await Http.GetStringAsync(LatestRelease)
+                Dim Json As String = Await Http.GetStringAsync(If(Environment.GetEnvironmentVariable("MUSICMINDER_RSGAIN_RELEASES"), LatestRelease))
                 Dim Latest = [Parse](Json)
                 Registry.Value(LastCheckKey) = Today
 
