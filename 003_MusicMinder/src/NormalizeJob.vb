@@ -491,10 +491,10 @@ Public Class NormalizeJob
                 Dim F2 = F
 
                 Through.Add(F2)
-                ' Trailing backslashes are trimmed on both sides, so a root given as "D:\Music\"
+                ' Trailing separators are trimmed on both sides, so a root given as "D:\Music\"
                 ' still matches "D:\Music". A folder under no root climbs until
                 ' Path.GetDirectoryName returns Nothing at the drive root.
-                If Roots.Any(Function(R) String.Equals(R.TrimEnd("\"c), F2.TrimEnd("\"c), StringComparison.OrdinalIgnoreCase)) Then Exit Do
+                If Roots.Any(Function(R) String.Equals(R.TrimEnd(Path.DirectorySeparatorChar), F2.TrimEnd(Path.DirectorySeparatorChar), StringComparison.OrdinalIgnoreCase)) Then Exit Do
 
                 F = Path.GetDirectoryName(F2)
             Loop
@@ -502,7 +502,7 @@ Public Class NormalizeJob
 
         ' Deepest first, so every folder's walk reads what the folders under it
         ' stamped not long before.
-        Dim Order = Through.OrderByDescending(Function(F) F.Count(Function(C) C = "\"c)).ThenBy(Function(F) F, StringComparer.OrdinalIgnoreCase).ToList()
+        Dim Order = Through.OrderByDescending(Function(F) F.Count(Function(C) C = Path.DirectorySeparatorChar)).ThenBy(Function(F) F, StringComparer.OrdinalIgnoreCase).ToList()
 
         Dim Done = 0
 
