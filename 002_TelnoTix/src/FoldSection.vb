@@ -165,6 +165,15 @@ Partial Public Class FoldSection
         Relayout()
     End Sub
 
+    ''' <summary>
+    ''' Body controls count only while visible, and none is while the form is hidden, so the section
+    ''' is measured again once it is shown.
+    ''' </summary>
+    Protected Overrides Sub OnVisibleChanged(e As EventArgs)
+        MyBase.OnVisibleChanged(e)
+        Relayout()
+    End Sub
+
     Private Function ContentExtent() As Integer
         ' With AutoHeight off, a BodyHeight of 0 leaves an open section only as tall as its
         ' header.

@@ -26,10 +26,10 @@ Public Class FontListbox
         lst_Fonts.Items.Clear()
 
         ' Each font is added once for every style in its AvailableStyles, so a font with several
-        ' styles fills several rows.
+        ' styles fills several rows, each with its own copy so that its Tag keeps its own style.
         For Each Font As FontFileInfo In fonts
             For Each Style As FontStyle In Font.AvailableStyles
-                Dim newItem As Integer = lst_Fonts.Items.Add(Font)
+                Dim newItem As Integer = lst_Fonts.Items.Add(New FontFileInfo(Font.FileInfo))
                 lst_Fonts.Items.Item(newItem).tag = Style
             Next
         Next
