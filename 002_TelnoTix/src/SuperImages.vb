@@ -55,7 +55,7 @@ Public Module SuperImages
     ''' <param name="DesiredWidth">Width of the new image</param>
     Public Function Crop(ByVal anImage As Image, ByVal DesiredHeight As Short, ByVal DesiredWidth As Short) As Image
         ' Initialize the cropper with the crop settings
-        Dim DesiredRect As New Rectangle(0, 0, DesiredHeight, DesiredWidth)
+        Dim DesiredRect As New Rectangle(0, 0, DesiredWidth, DesiredHeight)
         Return Crop(anImage, DesiredRect)
     End Function
 
@@ -69,7 +69,7 @@ Public Module SuperImages
     ''' <param name="DesiredWidth">Width of the new image</param>
     Public Function Crop(ByVal anImage As Image, ByVal FromX As Short, ByVal FromY As Short, ByVal DesiredHeight As Short, ByVal DesiredWidth As Short) As Image
         ' Initialize the cropper with the crop settings
-        Dim DesiredRect As New Rectangle(FromX, FromY, DesiredHeight, DesiredWidth)
+        Dim DesiredRect As New Rectangle(FromX, FromY, DesiredWidth, DesiredHeight)
         Return Crop(anImage, DesiredRect)
     End Function
 
@@ -91,7 +91,7 @@ Public Module SuperImages
     ''' <param name="DesiredHeight">Height of the new image</param>
     ''' <param name="DesiredWidth">Width of the new image</param>
     Public Function Stretch(ByVal anImage As Image, ByVal DesiredHeight As Short, ByVal DesiredWidth As Short) As Image
-        Dim DesiredSize As New Size(DesiredHeight, DesiredWidth)
+        Dim DesiredSize As New Size(DesiredWidth, DesiredHeight)
         Return Stretch(anImage, DesiredSize)
     End Function
 
@@ -102,7 +102,7 @@ Public Module SuperImages
     ''' <param name="DesiredHeight">The desired height</param>
     ''' <param name="DesiredWidth">The desired width</param>
     Public Function Cover(ByVal anImage As Image, ByVal DesiredHeight As Short, ByVal DesiredWidth As Short) As Image
-        Dim DesiredSize As New Size(DesiredHeight, DesiredWidth)
+        Dim DesiredSize As New Size(DesiredWidth, DesiredHeight)
         Return Cover(anImage, DesiredSize)
     End Function
 
@@ -139,7 +139,7 @@ Public Module SuperImages
     ''' <param name="DesiredHeight">The desired height</param>
     ''' <param name="DesiredWidth">The desired width</param>
     Public Function Fit(ByVal anImage As Image, ByVal DesiredHeight As Short, ByVal DesiredWidth As Short) As Image
-        Dim DesiredSize As New Size(DesiredHeight, DesiredWidth)
+        Dim DesiredSize As New Size(DesiredWidth, DesiredHeight)
         Return Fit(anImage, DesiredSize)
     End Function
 

@@ -1,0 +1,84 @@
+''' <summary>
+''' TelnoTix's picture kinds, languages and video conversion. VideoConvert finds the stand-in ffmpeg.exe
+''' and ffprobe.exe (stubs/ffmpeg) copied into LocalAppData\Zenratro\ffmpeg, which run Debian's ffmpeg.
+''' </summary>
+Public Class ConvertTests
+
+    Private Shared ReadOnly Clips As String = MakeClips()
+
+    ''' <summary>Installs the stand-ins where VideoConvert looks, and makes a 3-second MP4 (H.264, AAC, one English text subtitle) and a longer one.</summary>
+    Private Shared Function MakeClips() As String
+        Dim Install = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Zenratro", "ffmpeg")
+        Directory.CreateDirectory(Install)
+        Dim Built = Path.Combine(StubsFolder(), "ffmpeg", "bin", "Debug", "net48", "ffmpeg.exe")
+        File.Copy(Built, Path.Combine(Install, "ffmpeg.exe"), True)
+        File.Copy(Built, Path.Combine(Install, "ffprobe.exe"), True)
+
+        Dim Folder = ScratchFolder()
+        File.WriteAllText(Path.Combine(Folder, "cues.srt"), "1" & vbLf & "00:00:00,500 --> 00:00:02,000" & vbLf & "Hello from the cue" & vbLf)
+        MakeWithFfmpeg($"-f lavfi -i testsrc=duration=3:size=160x120:rate=10 -f lavfi -i sine=duration=3 -i ""{Folder}/cues.srt"" " &
+                       $"-map 0 -map 1 -map 2 -c:v libx264 -c:a aac -c:s mov_text -metadata:s:s:0 language=eng ""{Folder}/clip.mp4""")
+        MakeWithFfmpeg($"-f lavfi -i testsrc=duration=120:size=640x480:rate=25 -c:v libx264 -preset ultrafast ""{Folder}/long.mp4""")
+        Return Folder
+    End Function
+
+    <Fact>
+    Public Sub DescribesConvertsAndExtracts()
+        Dim Clip = Path.Combine(Clips, "clip.mp4")
+        Dim Told = VideoConvert.Describe(Clip)
+        Assert.InRange(Told.Seconds, 2.9, 3.2)
+        Assert.Equal("h264", Told.Video.Single().Codec)
+        Assert.Equal("aac", Told.Audio.Single().Codec)
+        Dim Cues = Told.Subtitles.Single()
+        Assert.Equal("eng", Cues.Language)
+
+        Dim Copied = Path.Combine(Clips, "copy.mkv")
+        Dim Steps As New List(Of Integer)
+        Dim Options As New VideoConvert.Options With {.Target = Copied}
+        Assert.True(VideoConvert.Convert(Clip, Options, AddressOf Steps.Add), VideoConvert.LastComplaint)
+        Assert.Equal(100, Steps.Max())
+        Assert.Equal(2, VideoConvert.Describe(Copied).Streams.Count)
+
+        Dim Encoded = Path.Combine(Clips, "small.mp4")
+        Dim Small As New VideoConvert.Options With {.Target = Encoded, .Video = VideoConvert.Treatment.Encode, .Quality = 40, .DropSubtitles = True}
+        Assert.Contains("-crf 40", VideoConvert.Arguments(Clip, Small, Told, VideoConvert.ContainerOf(Encoded), Encoded))
+        Assert.True(VideoConvert.Convert(Clip, Small))
+        Assert.Empty(VideoConvert.Describe(Encoded).Subtitles)
+
+        Dim Srt = VideoConvert.SubtitleFileFor(Clip, Cues)
+        Assert.Equal(Path.Combine(Clips, "clip.eng.srt"), Srt)
+        Assert.True(VideoConvert.ExtractSubtitle(Clip, Cues, Srt))
+        Assert.Contains("Hello from the cue", File.ReadAllText(Srt))
+    End Sub
+
+    <Fact>
+    Public Sub CancellingKillsFfmpegAndLeavesNoFile()
+        Dim Target = Path.Combine(Clips, "cancelled.mkv")
+        Dim Stop_ As New Threading.CancellationTokenSource()
+        Dim Options As New VideoConvert.Options With {.Target = Target, .Video = VideoConvert.Treatment.Encode, .Quality = 18}
+        Assert.False(VideoConvert.Convert(Path.Combine(Clips, "long.mp4"), Options, Sub(Percent) Stop_.Cancel(), Stop_.Token))
+        Threading.Thread.Sleep(500)
+        Assert.False(File.Exists(Target))
+        Assert.Empty(Directory.GetFiles(Clips, "cancelled*"))
+        Assert.DoesNotContain(Process.GetProcessesByName("ffmpeg"), Function(P) P.StartTime > Date.Now.AddMinutes(-1) AndAlso Not P.HasExited)
+    End Sub
+
+    <Fact>
+    Public Sub PictureKindsAndLanguages()
+        Assert.Equal("JPEG", PictureConvert.KindOf("photo.JPEG").Caption)
+        Assert.Null(PictureConvert.KindOf("notes.txt"))
+        Dim Png = PictureConvert.Kinds.Single(Function(K) K.Extension = ".png")
+        Assert.False(Png.Lossy)
+        Assert.Equal(Path.Combine("pics", "photo.png"), PictureConvert.Beside(Path.Combine("pics", "photo.jpg"), Png))
+
+        Assert.Equal("eng", Languages.CodeOf("English"))
+        Assert.Equal("", Languages.CodeOf("Klingonish"))
+        Assert.Equal("German", Languages.Named("ger"))
+        Assert.Equal("German", Languages.Named("deu"))
+        Assert.Equal("English", Languages.Guess("film.en.srt"))
+        Assert.Equal("French", Languages.Guess("film.French.srt"))
+        Assert.Equal("", Languages.Guess("film.srt"))
+        Assert.Contains("Spanish", Languages.Names)
+    End Sub
+
+End Class
