@@ -7,11 +7,17 @@ Public Class ImageProperties
         Me.Picture = Picture
     End Sub
 
-    ''' <summary>Sets every property item of this image on the target's image.</summary>
+    ''' <summary>
+    ''' Sets every property item of this image on the target's image. Where the platform holds no
+    ''' property items on the target (libgdiplus refuses them on a new bitmap), they are left out.
+    ''' </summary>
     Public Sub CloneTo(Target As ImageProperties)
-        For Each Item As Imaging.PropertyItem In Picture.PropertyItems
-            Target.Picture.SetPropertyItem(Item)
-        Next
+        Try
+            For Each Item As Imaging.PropertyItem In Picture.PropertyItems
+                Target.Picture.SetPropertyItem(Item)
+            Next
+        Catch ex As NotSupportedException
+        End Try
     End Sub
 
 End Class
