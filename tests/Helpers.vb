@@ -1,3 +1,5 @@
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>Runs the built programs as a user does, and makes scratch folders.</summary>
 Public Module Helpers
 
