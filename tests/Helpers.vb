@@ -42,6 +42,19 @@ Public Module Helpers
         Probe.Stop()
     End Function
 
+    ''' <summary>Waits, up to ten seconds, until a server listens on the port on 127.0.0.1.</summary>
+    Public Sub WaitForPort(Port As Integer)
+        For Attempt = 1 To 100
+            Try
+                Using Client As New Net.Sockets.TcpClient("127.0.0.1", Port)
+                End Using
+                Return
+            Catch
+                Threading.Thread.Sleep(100)
+            End Try
+        Next
+    End Sub
+
     ''' <summary>The built rsgain stand-in.</summary>
     Public Function RsGainStandIn() As String
         Return Path.Combine(StubsFolder(), "rsgain", "bin", "Debug", "net48", "rsgain.exe")

@@ -15,15 +15,7 @@ Public Class MusicMinderToolTests
         Dim Scripts = Path.Combine(StubsFolder(), "release-server")
         Assert.Equal(0, RunProgramPlain("bash", $"""{Path.Combine(Scripts, "fill.sh")}"" ""{Served}"" {Port}"))
         Server = Process.Start(New ProcessStartInfo("bash", $"""{Path.Combine(Scripts, "serve.sh")}"" ""{Served}"" {Port}") With {.UseShellExecute = False, .RedirectStandardError = True, .RedirectStandardOutput = True})
-        For Attempt = 1 To 100
-            Try
-                Using Client As New Net.Sockets.TcpClient("127.0.0.1", Port)
-                End Using
-                Exit For
-            Catch
-                Threading.Thread.Sleep(100)
-            End Try
-        Next
+        WaitForPort(Port)
         If Directory.Exists(RsGain.DownloadFolder) Then Directory.Delete(RsGain.DownloadFolder, True)
     End Sub
 

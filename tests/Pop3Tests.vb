@@ -19,17 +19,8 @@ Public Class Pop3Tests
         Shell("openssl", $"req -x509 -newkey rsa:2048 -nodes -days 30 -subj /CN=localhost -addext subjectAltName=DNS:localhost -keyout ""{Folder}/key.pem"" -out ""{Folder}/cert.pem""")
         Start("plain", $"ssl = no{vbLf}service pop3-login {{{vbLf} inet_listener pop3 {{{vbLf}  port = {PlainPort}{vbLf} }}{vbLf}}}")
         Start("tls", $"ssl = required{vbLf}ssl_cert = <{Folder}/cert.pem{vbLf}ssl_key = <{Folder}/key.pem{vbLf}service pop3-login {{{vbLf} inet_listener pop3 {{{vbLf}  port = 0{vbLf} }}{vbLf} inet_listener pop3s {{{vbLf}  port = {TlsPort}{vbLf}  ssl = yes{vbLf} }}{vbLf}}}")
-        For Each Port In {PlainPort, TlsPort}
-            For Attempt = 1 To 100
-                Try
-                    Using Client As New Net.Sockets.TcpClient("127.0.0.1", Port)
-                    End Using
-                    Exit For
-                Catch
-                    Threading.Thread.Sleep(100)
-                End Try
-            Next
-        Next
+        WaitForPort(PlainPort)
+        WaitForPort(TlsPort)
     End Sub
 
     Private Sub Start(Name As String, Extra As String)
