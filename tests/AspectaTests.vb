@@ -5,13 +5,18 @@ Public Class AspectaTests
 
     Private Shared ReadOnly Exe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Aspecta.exe")
 
-    ''' <summary>A 300×200 PNG whose left half is red and right half blue.</summary>
+    ''' <summary>The window's tests load Magick.NET in this process, as the program's start does.</summary>
+    Shared Sub New()
+        Program.KeepNativeLibrariesApart()
+    End Sub
+
+    ''' <summary>A 300×200 PNG (or BMP, by its name) whose left half is red and right half blue.</summary>
     Private Shared Function MakeImage(Folder As String, Optional Name As String = "in.png") As String
         Dim FilePath As String = Path.Combine(Folder, Name)
         Using B As New Bitmap(300, 200), G As Graphics = Graphics.FromImage(B)
             G.Clear(Color.Blue)
             G.FillRectangle(Brushes.Red, 0, 0, 150, 200)
-            B.Save(FilePath, Imaging.ImageFormat.Png)
+            B.Save(FilePath, If(Name.EndsWith(".bmp"), Imaging.ImageFormat.Bmp, Imaging.ImageFormat.Png))
         End Using
         Return FilePath
     End Function
@@ -92,27 +97,73 @@ Public Class AspectaTests
     End Sub
 
     <Fact>
-    Public Sub SavedSettingsDriveABatchAndResetClearsThem()
+    Public Sub WindowConvertSavesWhatABatchAndTheNextWindowUseAndResetClearsIt()
         Dim Folder = ScratchFolder()
-        MakeImage(Folder, "a.png")
-        MakeImage(Folder, "b.png")
-        Using Reg As New SystemRegistry("Aspecta", "Bralatia")
-            Reg.SetValue("OutputFormat", Array.IndexOf(Frame.OutputFormats, Frame.OutputFormats.First(Function(F) F.Contains(".gif"))))
-            Reg("AspectRatio") = "1:1"
+        Dim Photo = MakeImage(Folder, "photo.bmp")
+        For Each Name In {"a.bmp", "b.bmp", "c.bmp", "d.bmp"}
+            MakeImage(Folder, Name)
+        Next
+        Dim Png = Array.FindIndex(Frame.OutputFormats, Function(F) F.Contains(".png"))
+        Using Window As New Frame(New CommandLineArgs({Photo}))
+            Window.Show()
+            Application.DoEvents()
+            Window.OutputFormatList.SelectedIndex = Png
+            Window.AspectRatioList.SelectedItem = "1:1"
+            Using Answer("OK", New List(Of String))
+                Window.ConvertButton.PerformClick()
+            End Using
         End Using
-        Assert.Equal(0, Aspecta(Folder, "a.png b.png").Code)
-        Using Result As New Bitmap(Path.Combine(Folder, "b.gif"))
+        Using Result As New Bitmap(Path.Combine(Folder, "photo.png"))
             Assert.Equal(New Size(200, 200), Result.Size)
         End Using
-        Dim Run = Aspecta(Folder, "-Reset")
-        Assert.Equal(0, Run.Code)
         Using Reg As New SystemRegistry("Aspecta", "Bralatia")
-            Assert.Equal("", Reg("OutputFormat"))
-            Reg.DeleteApp()
+            Assert.Equal("1:1", Reg("AspectRatio"))
         End Using
-        Run = Aspecta(Folder, "-?")
+
+        Assert.Equal(0, Aspecta(Folder, "a.bmp b.bmp").Code)
+        Using Result As New Bitmap(Path.Combine(Folder, "b.png"))
+            Assert.Equal(New Size(200, 200), Result.Size)
+        End Using
+
+        Using Window As New Frame(Nothing)
+            Window.Show()
+            Assert.Equal(Png, Window.OutputFormatList.SelectedIndex)
+            Using Answer("OK", New List(Of String), Times:=2)
+                Window.cmd_Reset.PerformClick()
+            End Using
+        End Using
+        Assert.Equal(0, Aspecta(Folder, "c.bmp -Display=None").Code)
+        Assert.True(File.Exists(Path.Combine(Folder, "c.jpg")))
+
+        Using Reg As New SystemRegistry("Aspecta", "Bralatia")
+            Reg.SetValue("OutputFormat", Png)
+        End Using
+        Assert.Equal(0, Aspecta(Folder, "-Reset").Code)
+        Assert.Equal(0, Aspecta(Folder, "d.bmp -Display=None").Code)
+        Assert.True(File.Exists(Path.Combine(Folder, "d.jpg")))
+        Dim Run = Aspecta(Folder, "-?")
         Assert.Equal(0, Run.Code)
         Assert.Contains("Usage: Aspecta", Run.Output)
+    End Sub
+
+    <Fact>
+    Public Sub WatermarkTextCanBeTypedAgainAfterItWasEmptied()
+        Using Dialog As New WatermarkDialog()
+            Dialog.Show()
+            Dialog.chk_Visible.Checked = True
+            Dialog.txt_Visible.Text = ""
+            Assert.True(Dialog.txt_Visible.Enabled)
+            Dialog.txt_Visible.Text = "New mark"
+            Assert.True(Dialog.chk_Visible.Enabled)
+            Dialog.chk_Visible.Checked = True
+            Dialog.cmd_OK.PerformClick()
+            Assert.True(Dialog.VisibleEnabled)
+            Assert.Equal("New mark", Dialog.VisibleText)
+        End Using
+        Using Reg As New SystemRegistry("Aspecta", "Bralatia")
+            Assert.Equal("New mark", Reg("WatermarkVisible"))
+            Reg.DeleteApp()
+        End Using
     End Sub
 
     <Fact>

@@ -125,33 +125,6 @@ Public Class HelperTests
         Assert.NotEqual("", LibVersion.GetLibraryVersion())
     End Sub
 
-    ''' <summary>Clicks the named button of the first dialog that opens, and keeps what the dialog said.</summary>
-    Private Shared Function Answer(Button As String, Said As List(Of String)) As Timer
-        Dim Clicker As New Timer With {.Interval = 200}
-        AddHandler Clicker.Tick, Sub()
-                                     For Each Open As Form In Application.OpenForms.Cast(Of Form)().ToList()
-                                         Dim All = Everything(Open).ToList()
-                                         Dim Hit = All.OfType(Of Button)().FirstOrDefault(Function(B) B.Text.Replace("&", "") = Button)
-                                         If Hit Is Nothing Then Continue For
-                                         Said.AddRange(All.Select(Function(C) C.Text))
-                                         Clicker.Stop()
-                                         Hit.PerformClick()
-                                         Return
-                                     Next
-                                 End Sub
-        Clicker.Start()
-        Return Clicker
-    End Function
-
-    Private Shared Iterator Function Everything(Parent As Control) As IEnumerable(Of Control)
-        For Each Child As Control In Parent.Controls
-            Yield Child
-            For Each Inner In Everything(Child)
-                Yield Inner
-            Next
-        Next
-    End Function
-
     <Fact>
     Public Sub MessageBoxesAreAnswered()
         Using Owner As New Form With {.Text = "Owner"}

@@ -69,6 +69,35 @@ Public Module Helpers
         End Using
     End Sub
 
+    ''' <summary>Clicks the named button of the first dialogs that open (one, or Times), and keeps what they said.</summary>
+    Public Function Answer(Button As String, Said As List(Of String), Optional Times As Integer = 1) As Timer
+        Dim Clicker As New Timer With {.Interval = 200}
+        Dim Answered As New List(Of Form)
+        AddHandler Clicker.Tick, Sub()
+                                     For Each Open As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                                         Dim All = Everything(Open).ToList()
+                                         Dim Hit = All.OfType(Of Button)().FirstOrDefault(Function(B) B.Text.Replace("&", "") = Button)
+                                         If Hit Is Nothing OrElse Answered.Contains(Open) Then Continue For
+                                         Said.AddRange(All.Select(Function(C) C.Text))
+                                         Answered.Add(Open)
+                                         If Answered.Count = Times Then Clicker.Stop()
+                                         Hit.PerformClick()
+                                         Return
+                                     Next
+                                 End Sub
+        Clicker.Start()
+        Return Clicker
+    End Function
+
+    Public Iterator Function Everything(Parent As Control) As IEnumerable(Of Control)
+        For Each Child As Control In Parent.Controls
+            Yield Child
+            For Each Inner In Everything(Child)
+                Yield Inner
+            Next
+        Next
+    End Function
+
 End Module
 
 ''' <summary>Keeps every update a job reports, in order, as it reports them.</summary>

@@ -9,6 +9,11 @@ Public Class SettingsTests
             Reg.SetValue("On", True)
         End Using
         Using Reg As New SystemRegistry(Name)
+            Using Other As New SystemRegistry(Name)
+                Other("Other") = "there"
+            End Using
+            Reg("Text") = "hello"
+            Assert.Equal("there", Reg("Other"))
             Assert.Equal("hello", Reg("Text"))
             Assert.Equal(42, Reg.IntValue("Count"))
             Assert.True(Reg.BoolValue("On"))

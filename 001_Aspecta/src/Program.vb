@@ -21,20 +21,26 @@ Friend Module Program
     Private Function dlopen(FileName As String, Flags As Integer) As IntPtr
     End Function
 
+    ''' <summary>
+    ''' Under Mono every native library loads RTLD_GLOBAL, and Magick.NET's Linux library carries
+    ''' its own glib, cairo and fontconfig. libgdiplus is loaded first through a throwaway Bitmap,
+    ''' then Magick's library with RTLD_NOW|RTLD_DEEPBIND, so that each keeps its own.
+    ''' </summary>
+    Friend Sub KeepNativeLibrariesApart()
+        If Type.GetType("Mono.Runtime") IsNot Nothing AndAlso Environment.OSVersion.Platform = PlatformID.Unix Then
+            Call New Bitmap(1, 1).Dispose()
+            dlopen(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, If(Runtime.InteropServices.RuntimeInformation.OSArchitecture = Runtime.InteropServices.Architecture.Arm64,
+                   "libMagick.Native-Q8-arm64.dll.so", "libMagick.Native-Q8-x64.dll.so")), 2 Or 8)
+        End If
+    End Sub
+
     ' WinExe programs don't have a console; re-attach to the parent's
     ' (cmd, PowerShell, Windows Terminal) so headless mode can print output
     ' and set an exit code. Launched from Explorer there is no parent
     ' console and AttachConsole fails harmlessly.
     <STAThread()>
     Sub Main()
-        ' Under Mono every native library loads RTLD_GLOBAL, and Magick.NET's Linux library carries
-        ' its own glib, cairo and fontconfig. libgdiplus is loaded first through a throwaway Bitmap,
-        ' then Magick's library with RTLD_NOW|RTLD_DEEPBIND, so that each keeps its own.
-        If Type.GetType("Mono.Runtime") IsNot Nothing AndAlso Environment.OSVersion.Platform = PlatformID.Unix Then
-            Call New Bitmap(1, 1).Dispose()
-            dlopen(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, If(Runtime.InteropServices.RuntimeInformation.OSArchitecture = Runtime.InteropServices.Architecture.Arm64,
-                   "libMagick.Native-Q8-arm64.dll.so", "libMagick.Native-Q8-x64.dll.so")), 2 Or 8)
-        End If
+        KeepNativeLibrariesApart()
 
         ' The handle is checked so that output already redirected to a file or pipe is kept rather
         ' than replaced by the parent's console. kernel32 exists only on Windows.

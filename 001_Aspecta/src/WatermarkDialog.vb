@@ -66,11 +66,11 @@ Public Class WatermarkDialog
     End Sub
 
     Private Sub chk_Visible_CheckedChanged(sender As Object, e As EventArgs) Handles chk_Visible.CheckedChanged
-        txt_Visible.Enabled = chk_Visible.Checked
+        txt_Visible.Enabled = chk_Visible.Checked OrElse txt_Visible.Text.Length = 0
     End Sub
 
     Private Sub chk_Invisible_CheckedChanged(sender As Object, e As EventArgs) Handles chk_EXIF.CheckedChanged
-        txt_Exif.Enabled = chk_EXIF.Checked
+        txt_Exif.Enabled = chk_EXIF.Checked OrElse txt_Exif.Text.Length = 0
     End Sub
 
     Private Sub txt_Visible_TextChanged(sender As Object, e As EventArgs) Handles txt_Visible.TextChanged

@@ -140,11 +140,12 @@ Public Class SystemRegistry
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        ' After this the keys are closed, and further reads or writes through this instance
-        ' throw.
-        AppKey?.Close()
-        CompanyKey?.Close()
-        BaseKey?.Close()
+        ' On Windows the keys are closed after this, and further reads or writes through this
+        ' instance throw. Under Mono closing a key closes it for every other open handle on it, so there
+        ' the keys are only flushed to disk, and other instances on the same key keep working.
+        For Each Key In {AppKey, CompanyKey, BaseKey}
+            If Type.GetType("Mono.Runtime") Is Nothing Then Key?.Close() Else Key?.Flush()
+        Next
     End Sub
 
     Private Shared Function DetectAppName() As String
