@@ -35,13 +35,16 @@ Public Class MusicMinderFixTests
                                $"-filter_complex ""[1:a]aformat=channel_layouts=stereo[t];[0:a][t][2:a]concat=n=3:v=0:a=1"" ""{Path.Combine(Root, Folder, Name)}""")
             Next
         Next
-        Dim Results = Run(Root, New ScanOptions With {.Action = TagAction.LeaveTags, .StripSilence = True, .TailPad = 0.5})
+        Dim Stamp = New Date(2020, 5, 6, 7, 8, 9)
+        File.SetLastWriteTime(Path.Combine(Root, "Pop", "a.flac"), Stamp)
+        Dim Results = Run(Root, New ScanOptions With {.Action = TagAction.LeaveTags, .StripSilence = True, .TailPad = 0.5, .PreserveDates = True})
         Dim Pop = Results.Single(Function(R) R.Album.Folder.EndsWith("Pop"))
         Assert.Equal(AlbumOutcome.Fixed, Pop.Outcome)
         Assert.Equal("2 trimmed", Pop.FixSummary)
         Assert.True(Pop.Fixes.Single(Function(F) F.Track = "a.flac").Lossless)
         Assert.False(Pop.Fixes.Single(Function(F) F.Track = "b.mp3").Lossless)
         Assert.InRange(Duration(Path.Combine(Root, "Pop", "a.flac")), 2.3, 2.7)
+        Assert.Equal(Stamp, File.GetLastWriteTime(Path.Combine(Root, "Pop", "a.flac")))
         Assert.InRange(Duration(Path.Combine(Root, "Pop", "b.mp3")), 2.2, 2.8)
 
         Dim Classical = Results.Single(Function(R) R.Album.Folder.EndsWith("Classical"))
@@ -93,11 +96,11 @@ Public Class MusicMinderFixTests
 
     <Fact>
     Public Sub FormatsArtistCredits()
-        Dim Out = ArtistCredits.Normalize({"Main feat. Guest & Other"}, {"Main"}, "Song")
-        Assert.Equal(("Main; Guest; Other", True, False), (Out.Artist, Out.ArtistChanged, Out.AlbumArtistChanged))
+        Dim Out = ArtistCredits.Normalize({"Simon & Garfunkel featuring X"}, {"AC/DC"}, "Song")
+        Assert.Equal(("Simon & Garfunkel; X", True, "AC/DC", False), (Out.Artist, Out.ArtistChanged, Out.AlbumArtist, Out.AlbumArtistChanged))
         Out = ArtistCredits.Normalize({"Main"}, Nothing, "Song (feat. Guest)")
         Assert.Equal(("Main; Guest", "Song", True), (Out.Artist, Out.Title, Out.TitleChanged))
-        Out = ArtistCredits.Normalize({"One", "Two"}, {"One, Two"}, "Song [ft. Three]")
+        Out = ArtistCredits.Normalize({"One", "Two"}, {"One;Two"}, "Song [ft. Three]")
         Assert.Equal(("One; Two; Three", "One; Two", "Song"), (Out.Artist, Out.AlbumArtist, Out.Title))
         Assert.False(ArtistCredits.Normalize({"Main; Guest"}, {"Main"}, "Song").Changed)
 

@@ -53,8 +53,12 @@ Public Class MusicMinderTests
         Assert.Equal(AlbumOutcome.AlreadyTagged, Again.Outcome)
 
         Options.Action = TagAction.RemoveTags
+        Options.PreserveDates = True
+        Dim Stamp = New Date(2020, 5, 6, 7, 8, 9)
+        File.SetLastWriteTime(Path.Combine(Album, "Disc 1", "b.flac"), Stamp)
         Assert.Equal(AlbumOutcome.TagsRemoved, Results(Run(Root, Options)).Single().Outcome)
         Assert.True(Double.IsNaN(Tag(Path.Combine(Album, "Disc 1", "b.flac")).ReplayGainTrackGain))
+        Assert.Equal(Stamp, File.GetLastWriteTime(Path.Combine(Album, "Disc 1", "b.flac")))
     End Sub
 
     <Fact>

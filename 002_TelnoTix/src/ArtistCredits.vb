@@ -2,8 +2,8 @@ Imports System.Text.RegularExpressions
 
 ''' <summary>
 ''' Formats artist credits as "Artist; Guest; Guest": several performers, or one credit joined by
-''' "feat.", "ft.", "featuring", "&amp;", "," or "/", become one value, and a "(feat. X)" or "[feat. X]"
-''' in the title moves into the artist credit.
+''' "feat.", "ft.", "featuring" or ";", become one value, and a "(feat. X)" or "[feat. X]" in the title
+''' moves into the artist credit. A name with "&amp;", "," or "/" (AC/DC, Simon &amp; Garfunkel) stays whole.
 ''' </summary>
 Public Class ArtistCredits
 
@@ -18,7 +18,7 @@ Public Class ArtistCredits
         Public Property Title As String = ""
     End Class
 
-    Private Shared ReadOnly Joiners As New Regex("\s+(?:feat\.?|ft\.|featuring)\s+|\s*[&,/;]\s*", RegexOptions.IgnoreCase Or RegexOptions.Compiled)
+    Private Shared ReadOnly Joiners As New Regex("\s+(?:feat\.?|ft\.|featuring)\s+|\s*;\s*", RegexOptions.IgnoreCase Or RegexOptions.Compiled)
     Private Shared ReadOnly GuestInTitle As New Regex("\s*[\(\[]\s*(?:feat\.?|ft\.|featuring)\s+([^\)\]]+)[\)\]]", RegexOptions.IgnoreCase Or RegexOptions.Compiled)
 
     Public Shared Function Normalize(Performers As String(), AlbumArtists As String(), Title As String) As Outcome

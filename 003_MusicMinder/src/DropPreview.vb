@@ -20,6 +20,14 @@ Public Module DropPreview
         Public szPath As String
     End Structure
 
+    ' The icon at an index of an icon library, in one size (the low word of nIconSize); the
+    ' handle it gives is freed with DestroyIcon.
+    Private Declare Unicode Function SHDefExtractIcon Lib "shell32.dll" (
+        ByVal pszIconFile As String, ByVal iIndex As Integer, ByVal uFlags As UInteger,
+        ByRef phiconLarge As IntPtr, ByVal phiconSmall As IntPtr, ByVal nIconSize As UInteger) As Integer
+
+    Private Declare Function DestroyIcon Lib "user32.dll" (ByVal hIcon As IntPtr) As Boolean
+
     Private Const SIID_FOLDER As Integer = 3
     ''' <summary>
     ''' Zero asks only for szPath and iIcon, so no icon handle comes back that would need
@@ -124,11 +132,18 @@ Public Module DropPreview
             If SHGetStockIconInfo(SIID_FOLDER, SHGSI_ICONLOCATION, Info) <> 0 Then
                 Return Nothing
             End If
-            Using Extracted As Icon = New Icon(Icon.ExtractAssociatedIcon(Info.szPath), Size, Size)
-                If Extracted Is Nothing Then Return Nothing
-                ' ToBitmap copies the pixels, so the extracted icon can be disposed.
-                Return Extracted.ToBitmap()
-            End Using
+            Dim Handle As IntPtr
+            If SHDefExtractIcon(Info.szPath, Info.iIcon, 0, Handle, IntPtr.Zero, CUInt(Size)) <> 0 OrElse Handle = IntPtr.Zero Then
+                Return Nothing
+            End If
+            Try
+                Using Extracted As Icon = Icon.FromHandle(Handle)
+                    ' ToBitmap copies the pixels, so the extracted icon can be disposed.
+                    Return Extracted.ToBitmap()
+                End Using
+            Finally
+                DestroyIcon(Handle)
+            End Try
         Catch Ex As Exception
             Return Nothing
         End Try

@@ -186,7 +186,7 @@ Public Class NormalizeJob
 
                     Dim Started = Date.Now
                     ' Every track of the album is handed to rsgain, not only the changed ones.
-                    Result.ExitCode = Tool.RemoveTags(Album.Folder, Album.Tracks, Token)
+                    Result.ExitCode = Tool.RemoveTags(Album.Folder, Album.Tracks, Options.PreserveDates, Token)
                     Result.Elapsed = Date.Now - Started
                     Result.Outcome = If(Result.ExitCode = 0, AlbumOutcome.TagsRemoved, AlbumOutcome.Failed)
                     If Result.ExitCode <> 0 Then Result.Warnings.Add($"rsgain exited with code {Result.ExitCode}")
@@ -348,7 +348,7 @@ Public Class NormalizeJob
             ' ReplayGain tags are stale -- remove them now (at no extra cost
             ' in the rate, before the progress bar starts) so they neither
             ' survive on a file the scan then skips nor sit beside fresh ones.
-            Tool.RemoveTags(Album.Folder, Restamped, Token)
+            Tool.RemoveTags(Album.Folder, Restamped, Options.PreserveDates, Token)
             WriteLog($"    ReplayGain tags removed from {Restamped.Count} changed track(s)")
         End If
 

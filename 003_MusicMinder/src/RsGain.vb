@@ -109,10 +109,11 @@ Public Class RsGain
         Return Result
     End Function
 
-    ' Remove the ReplayGain tags from the given tracks.  Returns rsgain's exit code, 0 for success.
+    ' Remove the ReplayGain tags from the given tracks, keeping their dates when asked (-p).  Returns rsgain's exit code, 0 for success.
 
-    Public Function RemoveTags(Folder As String, Tracks As IEnumerable(Of String), Token As Threading.CancellationToken) As Integer
+    Public Function RemoveTags(Folder As String, Tracks As IEnumerable(Of String), PreserveDates As Boolean, Token As Threading.CancellationToken) As Integer
         Dim Args As New List(Of String) From {"custom", "-s", "d"}
+        If PreserveDates Then Args.Add("-p")
         Args.AddRange(Tracks)
         Dim [Exit] As Integer = 0
         Ffmpeg.RunRaw(ExePath, Args, Folder, Token, -1, [Exit])
