@@ -42,6 +42,15 @@ Public Class ContactTests
         CheckAnn(Again(0))
         Assert.Equal("X-CUSTOM:kept", Again(1).Extras.Single().Line)
         Assert.Equal("555-0199", Again(1).Phones.Single().Value)
+
+        ' An emoji is two UTF-16 halves; wherever the fold falls, the saved card gives it back whole.
+        Dim Saved = Path.Combine(ScratchFolder(), "emoji.vcf")
+        For Pad = 64 To 72
+            Dim Note = New String("a"c, Pad) & Char.ConvertFromUtf32(&H1F600) & " end"
+            Dim Card = VCard.Parse(String.Join(vbCrLf, {"BEGIN:VCARD", "VERSION:4.0", "FN:Emoji", "NOTE:" & Note, "END:VCARD"})).Single()
+            File.WriteAllText(Saved, VCard.WrittenOne(Card))
+            Assert.Equal(Note, VCard.ReadFile(Saved).Single().Note)
+        Next
     End Sub
 
     <Fact>

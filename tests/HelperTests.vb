@@ -31,6 +31,13 @@ Public Class HelperTests
                 Assert.True(Fitted.Width <= 60 AndAlso Fitted.Height <= 100, Fitted.Size.ToString())
             End Using
         End Using
+        Dim IconFile = Path.Combine(ScratchFolder(), "picture.ico")
+        Using Small As New Bitmap(48, 32)
+            SuperImages.SaveAsIcon(Small, IconFile)
+        End Using
+        Using Saved As New Icon(IconFile)
+            Assert.Equal(New Size(48, 32), Saved.Size)
+        End Using
     End Sub
 
     <Fact>
@@ -73,6 +80,10 @@ Public Class HelperTests
         SuperImages.CopyResized(New FileInfo(Source), Target, 100, 150)
         Using Small = Image.FromFile(Path.Combine(Folder, "small.jpg"))
             Assert.Equal(New Size(150, 100), Small.Size)
+        End Using
+        SuperImages.CopyResized(New FileInfo(Source), Path.Combine(Folder, "tall.jpg"), 150, 100, Stretch:=True)
+        Using Tall = Image.FromFile(Path.Combine(Folder, "tall.jpg"))
+            Assert.Equal(New Size(100, 150), Tall.Size)
         End Using
     End Sub
 

@@ -106,22 +106,26 @@ Public Class LibraryControlTests
     End Sub
 
     <Fact>
-    Public Sub FontListboxKeepsEachRowsStyle()
+    Public Sub FontListboxRowsHandTheirOwnStyleAndPrivateFontsTheirOwnFamily()
         Dim Folder = ScratchFolder()
-        File.Copy("/usr/share/fonts/truetype/liberation/LiberationSans-Regular.ttf", Path.Combine(Folder, "LiberationSans-Regular.ttf"))
-        Assert.NotNull(PrivateFonts.Load(Path.Combine(Folder, "LiberationSans-Regular.ttf")))
+        For Each Name In {"LiberationSans-Regular.ttf", "LiberationSerif-Regular.ttf", "LiberationMono-Regular.ttf"}
+            File.Copy("/usr/share/fonts/truetype/liberation/" & Name, Path.Combine(Folder, Name))
+        Next
+        Assert.Equal("Liberation Sans", PrivateFonts.Load(Path.Combine(Folder, "LiberationSans-Regular.ttf")).Name)
+        Assert.Equal("Liberation Serif", PrivateFonts.Load(Path.Combine(Folder, "LiberationSerif-Regular.ttf")).Name)
+        Assert.Equal("Liberation Mono", PrivateFonts.From(Path.Combine(Folder, "LiberationMono-Regular.ttf"), 10, FontStyle.Regular, "Sans").FontFamily.Name)
         Using Host As New Form, Fonts As New FontListbox
             Host.Controls.Add(Fonts)
-            Dim Chosen As FontFileInfo = Nothing
-            AddHandler Fonts.FontSelected, Sub(F) Chosen = F
+            Dim Chosen As FontStyle? = Nothing
+            AddHandler Fonts.FontSelected, Sub(F) Chosen = F.FontStyle
             Fonts.LoadFonts(New FontFileList(Folder))
             Dim List = CType(Fonts.Controls.Find("lst_Fonts", True).First(), ListBox)
             Assert.True(List.Items.Count >= 2)
             List.SelectedIndex = 0
-            Assert.NotNull(Chosen)
-            Assert.Equal(FontStyle.Regular, Fonts.SelectedFontInfo.FontStyle)
+            Assert.Equal(FontStyle.Regular, Chosen)
             List.SelectedIndex = List.Items.Count - 1
-            Assert.NotEqual(FontStyle.Regular, Fonts.SelectedFontInfo.FontStyle)
+            Assert.NotEqual(FontStyle.Regular, Chosen)
+            Assert.Equal(List.Items(List.Items.Count - 1).Tag, Chosen)
         End Using
     End Sub
 

@@ -27,6 +27,16 @@ Public Class SettingsTests
     End Sub
 
     <Fact>
+    Public Sub CredentialsAreKeptReplacedAndForgotten()
+        Dim Purpose As String = "Test" & Guid.NewGuid().ToString("N")
+        Assert.True(Credentials.Keep(Purpose, "first"))
+        Assert.True(Credentials.Keep(Purpose, "second"))
+        Assert.Equal("second", Credentials.Recall(Purpose))
+        Assert.True(Credentials.Forget(Purpose))
+        Assert.Equal("", Credentials.Recall(Purpose))
+    End Sub
+
+    <Fact>
     Public Sub IniFileRoundTripsAndIsCreatedWhenMissing()
         Dim Folder As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"), "sub")
         Dim FilePath As String = Path.Combine(Folder, "test.ini")

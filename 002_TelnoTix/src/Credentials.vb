@@ -34,8 +34,7 @@ Public NotInheritable Class Credentials
             ' .cred is therefore replaced whole or left as it was.
             Dim Temp As String = FilePath & ".part"
             File.WriteAllBytes(Temp, Encrypted)
-            File.Delete(FilePath)
-            File.Move(Temp, FilePath)
+            If File.Exists(FilePath) Then File.Replace(Temp, FilePath, Nothing) Else File.Move(Temp, FilePath)
             Return True
         Catch SomeEx As Exception
             Return False

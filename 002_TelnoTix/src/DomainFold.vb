@@ -155,9 +155,10 @@ Public NotInheritable Class DomainFold
     ''' <summary>
     ''' The readings of a registrable domain: its skeleton, then the skeleton with each kind of look-alike
     ''' letters read as the ones they imitate (rn as m, vv as w, 1 as l, 0 as o, …), then with all of them at once.
+    ''' Flags are those the caller's own Canon of Reg filled; they are left as they are, so no swap is listed twice.
     ''' </summary>
     Public Shared Iterator Function Variants(Reg As String, Flags As FoldFlags) As IEnumerable(Of FoldVariant)
-        Dim Skeleton As String = Canon(Reg, If(Flags, New FoldFlags()))
+        Dim Skeleton As String = Canon(Reg, New FoldFlags())
         Dim Label As String = FirstLabel(Skeleton), Rest As String = Skeleton.Substring(Label.Length)
         Yield New FoldVariant With {.Text = Skeleton}
 

@@ -3,6 +3,8 @@ Public Class FontListbox
 
     Private MyFonts As FontFileList
     Private MySampleText As String = "AaBbCc The quick brown fox"
+    ' The box around the last press that the pointer must leave before a drag starts.
+    Private MyPressedBox As Rectangle
 
     Public Event FontSelected(Font As FontFileInfo)
 
@@ -43,6 +45,15 @@ Public Class FontListbox
     End Property
 
     Private Sub lst_Fonts_MouseDown(sender As Object, e As MouseEventArgs) Handles lst_Fonts.MouseDown
+        ' The drag starts in MouseMove: under Mono a drag started on the press swallows the
+        ' button-up, and with it the click that selects a row.
+        MyPressedBox = New Rectangle(e.X - SystemInformation.DragSize.Width \ 2, e.Y - SystemInformation.DragSize.Height \ 2,
+                                     SystemInformation.DragSize.Width, SystemInformation.DragSize.Height)
+    End Sub
+
+    Private Sub lst_Fonts_MouseMove(sender As Object, e As MouseEventArgs) Handles lst_Fonts.MouseMove
+        If e.Button = MouseButtons.None OrElse MyPressedBox.IsEmpty OrElse MyPressedBox.Contains(e.Location) Then Return
+        MyPressedBox = Rectangle.Empty
 
         Dim index As Integer = lst_Fonts.SelectedIndex
         If index < 0 Then Return
@@ -56,8 +67,8 @@ Public Class FontListbox
 
         Dim Font As FontFileInfo = TryCast(lst_Fonts.SelectedItem, FontFileInfo)
         If Font IsNot Nothing Then
-            RaiseEvent FontSelected(Font)
             Font.FontStyle = lst_Fonts.Items(lst_Fonts.SelectedIndex).Tag
+            RaiseEvent FontSelected(Font)
         End If
     End Sub
 

@@ -6,6 +6,13 @@ Public Class ListBuilder
     ''' transfer. It is Nothing when the dropped text came from outside this control.
     ''' </summary>
     Dim _dragSourceList As ListBox = Nothing
+    ''' <summary>
+    ''' The list and item of the last left press, and the box around it that the pointer must
+    ''' leave before a drag starts.
+    ''' </summary>
+    Dim _pressedList As ListBox = Nothing
+    Dim _pressedIndex As Integer
+    Dim _pressedBox As Rectangle
 
     Public Sub New()
         InitializeComponent()
@@ -113,11 +120,22 @@ Public Class ListBuilder
         ' A press below the last item starts no drag.
         If Index < 0 Then Return
 
-        _dragSourceList = Source
+        ' The drag starts in MouseMove: under Mono a drag started on the press swallows the
+        ' button-up, and with it every click and double-click.
+        _pressedList = Source
+        _pressedIndex = Index
+        _pressedBox = New Rectangle(E.X - SystemInformation.DragSize.Width \ 2, E.Y - SystemInformation.DragSize.Height \ 2,
+                                    SystemInformation.DragSize.Width, SystemInformation.DragSize.Height)
+    End Sub
+
+    Private Sub List_MouseMove(Sender As Object, E As MouseEventArgs) Handles lst_Available.MouseMove, lst_Chosen.MouseMove
+        If E.Button <> MouseButtons.Left OrElse Sender IsNot _pressedList OrElse _pressedBox.Contains(E.Location) Then Return
+        _dragSourceList = _pressedList
+        _pressedList = Nothing
 
         ' DoDragDrop does not return until the drop ends, so the DragDrop handlers run and reset
         ' _dragSourceList inside this call.
-        Source.DoDragDrop(Source.Items(Index).ToString(), DragDropEffects.Move)
+        _dragSourceList.DoDragDrop(_dragSourceList.Items(_pressedIndex).ToString(), DragDropEffects.Move)
     End Sub
 
     Private Sub lst_Available_DragEnter(Sender As Object, E As DragEventArgs) Handles lst_Available.DragEnter

@@ -31,14 +31,14 @@ Public NotInheritable Class PrivateFonts
         If Known.TryGetValue(FullPath, Found) Then Return Found
         Try
             If Not File.Exists(FullPath) Then Return Nothing
-            ' AddFontFile does not return what it added, so the family count before and after
-            ' shows whether anything new arrived.
-            Dim Before As Integer = Loaded.Families.Length
+            ' AddFontFile does not return what it added, and the collection is not kept in the
+            ' order fonts were added, so the family names before and after show what arrived.
+            Dim Before As List(Of String) = Loaded.Families.Select(Function(F) F.Name).ToList()
             Loaded.AddFontFile(FullPath)
-            ' The count also stays the same when the file's family name is already in the
+            ' No new name arrives either when the file's family name is already in the
             ' collection. That case returns Nothing too.
-            If Loaded.Families.Length <= Before Then Return Nothing
-            Dim Family As FontFamily = Loaded.Families(Loaded.Families.Length - 1)
+            Dim Family As FontFamily = Loaded.Families.FirstOrDefault(Function(F) Not Before.Contains(F.Name))
+            If Family Is Nothing Then Return Nothing
             Known(FullPath) = Family
             Return Family
         Catch Ex As Exception

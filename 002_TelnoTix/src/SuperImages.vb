@@ -337,9 +337,12 @@ Public Module SuperImages
     ''' <param name="anImage">The image to be saved as an icon (Will be converted to bitmap)</param>
     ''' <param name="TargetPathname">The pathname for the icon to be saved (should end in ".ico")</param>
     Public Sub SaveAsIcon(ByVal anImage As Image, ByVal TargetPathname As String)
-        ' Save is called on a clone, so anImage itself is never the object saved.
-        Dim ConvertedImage As Object = anImage.Clone
-        ConvertedImage.Save(TargetPathname, ImageFormat.Icon)
+        ' A copy is written, so anImage itself is never the object saved. GDI+ has no icon
+        ' encoder (ImageFormat.Icon writes a PNG), so IconStreamWriter writes the .ico.
+        Using ConvertedImage As New Bitmap(anImage), Writer As New IconStreamWriter(TargetPathname)
+            Writer.Add(ConvertedImage)
+            Writer.Write()
+        End Using
     End Sub
 
     Public Sub CopyResized(aFile As FileInfo, TargetPath As String, NewHeight As Short, NewWidth As Short, Optional RetainProperties As Boolean = True, Optional Stretch As Boolean = False)
@@ -361,6 +364,8 @@ Public Module SuperImages
 
     Public Function ScaleImage(OldImage As Image, TargetHeight As Integer, TargetWidth As Integer, Optional Stretch As Boolean = False) As Image
 
+        ' Stretched, the copy fills the target width and height whatever the aspect ratio.
+        If Stretch Then Return New Bitmap(OldImage, TargetWidth, TargetHeight)
 
         Dim NewHeight As Integer = TargetHeight
         ' Here / is floating-point division, rounded on assignment. For example, a 400x300 image

@@ -562,10 +562,12 @@ Public Module VCard
         Dim PieceBytes As Integer = 0
         ' The first line may hold 75 bytes. Each later line holds 74, so that with its leading
         ' space it is also 75 bytes. Width is counted in UTF-8 bytes, so a break never falls
-        ' inside a character's bytes.
+        ' inside a character's bytes. Text elements keep a surrogate pair (an emoji, say) whole.
         Dim Room As Integer = 75
-        For Each Character As Char In Line
-            Dim Width As Integer = System.Text.Encoding.UTF8.GetByteCount(Character.ToString())
+        Dim Elements = Globalization.StringInfo.GetTextElementEnumerator(Line)
+        While Elements.MoveNext()
+            Dim Character As String = Elements.GetTextElement()
+            Dim Width As Integer = System.Text.Encoding.UTF8.GetByteCount(Character)
             If PieceBytes + Width > Room Then
                 Result.Append(Piece.ToString()).Append(vbCrLf).Append(" ")
                 Piece.Clear()
@@ -574,7 +576,7 @@ Public Module VCard
             End If
             Piece.Append(Character)
             PieceBytes += Width
-        Next
+        End While
         Result.Append(Piece.ToString())
         Return Result.ToString()
     End Function
