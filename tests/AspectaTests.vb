@@ -98,6 +98,9 @@ Public Class AspectaTests
 
     <Fact>
     Public Sub WindowConvertSavesWhatABatchAndTheNextWindowUseAndResetClearsIt()
+        Using Reg As New SystemRegistry("Aspecta", "Bralatia")
+            Reg.DeleteApp()
+        End Using
         Dim Folder = ScratchFolder()
         Dim Photo = MakeImage(Folder, "photo.bmp")
         For Each Name In {"a.bmp", "b.bmp", "c.bmp", "d.bmp"}

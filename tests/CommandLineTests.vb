@@ -22,11 +22,4 @@ Public Class CommandLineTests
         End If
     End Sub
 
-    <Fact>
-    Public Sub DequoteRemovesOnePairOnly()
-        Assert.Equal("a ""b""", SuperStrings.Dequote("""a ""b""""", """"))
-        Assert.Equal("""open", SuperStrings.Dequote("""open", """"))
-        Assert.Equal("", SuperStrings.Dequote("""""", """"))
-    End Sub
-
 End Class

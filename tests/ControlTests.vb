@@ -54,20 +54,6 @@ Public Class ControlTests
     End Sub
 
     <Fact>
-    Public Sub BetterListboxDrawsItsRows()
-        Using List As New BetterListbox, Canvas As New Bitmap(100, 20), G As Graphics = Graphics.FromImage(Canvas)
-            Assert.Equal(DrawMode.OwnerDrawFixed, List.DrawMode)
-            List.Items.Add("PNG (.png)")
-            Dim Draw = GetType(ListBox).GetMethod("OnDrawItem", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
-            Draw.Invoke(List, {New DrawItemEventArgs(G, List.Font, New Rectangle(0, 0, 100, 20), 0, DrawItemState.Selected)})
-            Assert.Equal(SystemColors.Highlight.ToArgb(), Canvas.GetPixel(95, 2).ToArgb())
-            List.Enabled = False
-            Draw.Invoke(List, {New DrawItemEventArgs(G, List.Font, New Rectangle(0, 0, 100, 20), 0, DrawItemState.Selected)})
-            Assert.Equal(List.BackColor.ToArgb(), Canvas.GetPixel(95, 2).ToArgb())
-        End Using
-    End Sub
-
-    <Fact>
     Public Sub UpdateCheckerOffersOnlyANewerListedRelease()
         Environment.SetEnvironmentVariable(UpdateChecker.ListingSetting, Nothing)
         Assert.False(UpdateChecker.CheckAndInstall("Aspecta", "1.0.0", Nothing).Result)

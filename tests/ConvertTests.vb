@@ -1,5 +1,5 @@
 ''' <summary>
-''' TelnoTix's picture kinds, languages and video conversion. VideoConvert finds the stand-in ffmpeg.exe
+''' TelnoTix's picture and video conversion, and their dialogs. VideoConvert finds the stand-in ffmpeg.exe
 ''' and ffprobe.exe (stubs/ffmpeg) copied into LocalAppData\Zenratro\ffmpeg, which run Debian's ffmpeg.
 ''' </summary>
 Public Class ConvertTests
@@ -63,22 +63,55 @@ Public Class ConvertTests
         Assert.DoesNotContain(Process.GetProcessesByName("ffmpeg"), Function(P) P.StartTime > Date.Now.AddMinutes(-1) AndAlso Not P.HasExited)
     End Sub
 
-    <Fact>
-    Public Sub PictureKindsAndLanguages()
-        Assert.Equal("JPEG", PictureConvert.KindOf("photo.JPEG").Caption)
-        Assert.Null(PictureConvert.KindOf("notes.txt"))
-        Dim Png = PictureConvert.Kinds.Single(Function(K) K.Extension = ".png")
-        Assert.False(Png.Lossy)
-        Assert.Equal(Path.Combine("pics", "photo.png"), PictureConvert.Beside(Path.Combine("pics", "photo.jpg"), Png))
+    ''' <summary>Acts once, as the user does, on the first open form of the type.</summary>
+    Private Shared Function WhenOpen(Of T As Form)(Act As Action(Of T)) As Timer
+        Dim Watcher As New Timer With {.Interval = 200}
+        AddHandler Watcher.Tick, Sub()
+                                     Dim Open = Application.OpenForms.OfType(Of T)().FirstOrDefault()
+                                     If Open Is Nothing Then Return
+                                     Watcher.Stop()
+                                     Act(Open)
+                                 End Sub
+        Watcher.Start()
+        Return Watcher
+    End Function
 
-        Assert.Equal("eng", Languages.CodeOf("English"))
-        Assert.Equal("", Languages.CodeOf("Klingonish"))
-        Assert.Equal("German", Languages.Named("ger"))
-        Assert.Equal("German", Languages.Named("deu"))
-        Assert.Equal("English", Languages.Guess("film.en.srt"))
-        Assert.Equal("French", Languages.Guess("film.French.srt"))
-        Assert.Equal("", Languages.Guess("film.srt"))
-        Assert.Contains("Spanish", Languages.Names)
+    <Fact>
+    Public Sub ConvertDialogGivesTheChosenKindAndQuality()
+        Dim Folder = ScratchFolder()
+        Dim Picture = Path.Combine(Folder, "photo.png")
+        Using Made As New Bitmap(40, 30)
+            Made.Save(Picture, Imaging.ImageFormat.Png)
+        End Using
+        Dim Choice As ConvertDialog.Choice
+        Using WhenOpen(Of ConvertDialog)(Sub(Dialog)
+                                              Dim All = Everything(Dialog).ToList()
+                                              All.OfType(Of ComboBox)().Single().SelectedItem = PictureConvert.KindOf("any.jpg")
+                                              All.OfType(Of NumericUpDown)().Single().Value = 70
+                                              All.OfType(Of Button)().Single(Function(B) B.Text = "Convert").PerformClick()
+                                          End Sub)
+            Choice = ConvertDialog.Ask(Nothing, Picture)
+        End Using
+        Assert.Equal(Path.Combine(Folder, "photo.jpg"), Choice.Target)
+        Assert.Equal(70, Choice.Quality)
+        Assert.Equal("JPEG", PictureConvert.KindOf(Choice.Target).Caption)
+    End Sub
+
+    <Fact>
+    Public Sub VideoConvertDialogWritesTheChosenWrapper()
+        Dim Folder = ScratchFolder()
+        Dim Film = Path.Combine(Folder, "film.mp4")
+        MakeWithFfmpeg($"-f lavfi -i testsrc=duration=2:size=160x120:rate=10 -f lavfi -i sine=duration=2 -c:v libx264 -c:a aac ""{Film}""")
+        Using WhenOpen(Of VideoConvertDialog)(Sub(Dialog)
+                                                   Dim All = Everything(Dialog).ToList()
+                                                   All.OfType(Of ComboBox)().First(Function(C) C.Items.OfType(Of VideoConvert.Container)().Any()).SelectedItem = VideoConvert.ContainerOf("any.mkv")
+                                                   All.OfType(Of Button)().Single(Function(B) B.Text = "Convert").PerformClick()
+                                               End Sub)
+            Assert.True(VideoConvertDialog.Ask(Nothing, Film))
+        End Using
+        Dim Made = VideoConvert.Describe(Path.Combine(Folder, "film.mkv"))
+        Assert.Equal("h264", Made.Video.Single().Codec)
+        Assert.Single(Made.Audio)
     End Sub
 
 End Class

@@ -132,20 +132,6 @@ Public Class MusicMinderFixTests
     End Sub
 
     <Fact>
-    Public Sub CompilationHandlingPicksTrackGainOnly()
-        Dim Root = ScratchFolder()
-        Dim Album = Path.Combine(Root, "Various Artists", "Summer")
-        Directory.CreateDirectory(Album)
-        MakeWithFfmpeg($"-f lavfi -i sine=duration=1 ""{Path.Combine(Album, "a.flac")}""")
-        Dim Detected = Run(Root, New ScanOptions With {.Compilations = CompilationHandling.Detect}).Single()
-        Assert.True(Detected.Album.IsCompilation)
-        Assert.Null(Detected.Gain)
-        Dim NoneAre = Run(Root, New ScanOptions With {.Compilations = CompilationHandling.NoneAreCompilations, .SkipTagged = False}).Single()
-        Assert.False(NoneAre.Album.IsCompilation)
-        Assert.NotNull(NoneAre.Gain)
-    End Sub
-
-    <Fact>
     Public Sub DropPreviewListsContentsAndFindsTheFirstCover()
         Dim Root = ScratchFolder()
         Directory.CreateDirectory(Path.Combine(Root, "Disc 1"))

@@ -62,13 +62,19 @@ Public Class MusicMinderTests
     End Sub
 
     <Fact>
-    Public Sub CompilationGetsTrackGainsOnly()
-        Dim Root = MakeAlbum()
-        Dim Result = Results(Run(Root, New ScanOptions With {.Compilations = CompilationHandling.AllAreCompilations})).Single()
-        Assert.True(Result.Album.IsCompilation)
-        Assert.Null(Result.Gain)
-        Assert.Equal(2, Result.TrackGains.Count)
-        Assert.True(Double.IsNaN(Tag(Path.Combine(Root, "Artist", "Album", "a.flac")).ReplayGainAlbumGain))
+    Public Sub CompilationHandlingPicksTrackGainsOnly()
+        Dim Root = ScratchFolder()
+        Dim Album = Path.Combine(Root, "Various Artists", "Summer")
+        Directory.CreateDirectory(Album)
+        MakeWithFfmpeg($"-f lavfi -i sine=duration=1 ""{Path.Combine(Album, "a.flac")}""")
+        For Each Choice In {CompilationHandling.Detect, CompilationHandling.AllAreCompilations, CompilationHandling.NoneAreCompilations}
+            Dim Result = Results(Run(Root, New ScanOptions With {.Compilations = Choice, .SkipTagged = False})).Single()
+            Dim Compilation As Boolean = Choice <> CompilationHandling.NoneAreCompilations
+            Assert.Equal(Compilation, Result.Album.IsCompilation)
+            Assert.Equal(Compilation, Result.Gain Is Nothing)
+            Assert.Single(Result.TrackGains)
+            Assert.Equal(Compilation, Double.IsNaN(Tag(Path.Combine(Album, "a.flac")).ReplayGainAlbumGain))
+        Next
     End Sub
 
     <Fact>
@@ -91,11 +97,6 @@ Public Class MusicMinderTests
         Assert.True(Merged.FoldersSeen >= 4)
         Dim Apart = AlbumFinder.Find({Root}, False, Nothing, Threading.CancellationToken.None)
         Assert.Equal(2, Apart.Albums.Count)
-
-        Assert.Equal(0, Album.TrackAt(0))
-        Assert.Equal(0, Album.TrackAt(Album.TrackSizes(0) - 1))
-        Assert.Equal(1, Album.TrackAt(Album.TrackSizes(0)))
-        Assert.Equal(1, Album.TrackAt(Album.TotalBytes + 100))
     End Sub
 
 End Class

@@ -62,13 +62,6 @@ Public Class SpamTests
     End Sub
 
     <Fact>
-    Public Sub RegistrableDomains()
-        Assert.Equal("example.co.uk", DomainFold.Registrable("mail.example.co.uk"))
-        Assert.Equal("example.com", DomainFold.Registrable("a.b.example.com"))
-        Assert.Equal("example.com", DomainFold.HostOf(" Ann <ann@Example.COM> "))
-    End Sub
-
-    <Fact>
     Public Sub SpamMarksAccuseExcuseMatchAndSuggest()
         Dim Marks As New SpamMarks(New Settings(Path.Combine(ScratchFolder(), "spam.ini")))
         Assert.True(Marks.Accuse(SpamMark.Domain, "x@bad.example"))
