@@ -141,8 +141,8 @@ Public Class SystemRegistry
 
     Public Sub Dispose() Implements IDisposable.Dispose
         ' On Windows the keys are closed after this, and further reads or writes through this
-        ' instance throw. Under Mono closing a key closes it for every other open handle on it, so there
-        ' the keys are only flushed to disk, and other instances on the same key keep working.
+        ' instance throw. Under Mono closing a key closes it for every other open handle on it,
+        ' so there the keys are only flushed to disk, and other instances on the key keep working.
         For Each Key In {AppKey, CompanyKey, BaseKey}
             If Type.GetType("Mono.Runtime") Is Nothing Then Key?.Close() Else Key?.Flush()
         Next
