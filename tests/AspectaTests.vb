@@ -110,6 +110,11 @@ Public Class AspectaTests
         Using Window As New Frame(New CommandLineArgs({Photo}))
             Window.Show()
             Application.DoEvents()
+            Window.OutputFormatList.SelectedIndex = Array.FindIndex(Frame.OutputFormats, Function(F) F.Contains(".jp2"))
+            Using Saving = Answer("Save", New List(Of String)), Telling = Answer("OK", New List(Of String))
+                Window.SaveAsButton.PerformClick()
+            End Using
+            Assert.True(File.Exists(Path.Combine(Folder, "photo.jp2")))
             Window.OutputFormatList.SelectedIndex = Png
             Window.AspectRatioList.SelectedItem = "1:1"
             Using Answer("OK", New List(Of String))
@@ -185,6 +190,11 @@ Public Class AspectaTests
         Settings.ApplyArgs(New CommandLineArgs({"-Aspect=Free ratio"}))
         Assert.Equal("Free ratio", Settings.Aspect)
         Assert.Throws(Of ArgumentException)(Sub() Settings.ApplyArgs(New CommandLineArgs({"-Aspect=wide"})))
+        Settings.Aspect = "150x100"
+        Using Img As New ImageMagick.MagickImage(ImageMagick.MagickColors.Red, 300, 200)
+            Settings.ApplyAll(Img)
+            Assert.Equal((150, 100), (CInt(Img.Width), CInt(Img.Height)))
+        End Using
     End Sub
 
     <Fact>

@@ -298,12 +298,9 @@ Public Class ConversionSettings
             Return TargetW > 0 OrElse TargetH > 0
         End If
 
-        ' Pixel size ("WxH px") or platform preset ("Name (WxH)")
+        ' Pixel size ("WxH", "WxH px", as IsKnownAspect accepts it) or platform preset ("Name (WxH)")
         Dim RatW As Integer = 0, RatH As Integer = 0
-        If Sel.EndsWith(" px", StringComparison.OrdinalIgnoreCase) Then
-            Dim D As String() = Sel.Substring(0, Sel.Length - 3).Split(New Char() {"x"c, "X"c}, StringSplitOptions.None)
-            If D.Length = 2 Then Integer.TryParse(D(0), RatW) : Integer.TryParse(D(1), RatH)
-        Else
+        If Not TryParsePixelSize(Sel, RatW, RatH) Then
             ' Without parentheses the size stays 0x0, and the text falls through to the W:H ratio
             ' parse.
             ParsePlatformSize(Sel, RatW, RatH)

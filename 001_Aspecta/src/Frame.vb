@@ -917,18 +917,19 @@ Public Class Frame
         If SourceImage Is Nothing Then Exit Sub
         Using SaveDialog As New SaveFileDialog()
             SaveDialog.Filter = "JPEG (*.jpg)|*.jpg|PNG (*.png)|*.png|WebP (*.webp)|*.webp|AVIF (*.avif)|*.avif|" &
-                                "BMP (*.bmp)|*.bmp|GIF (*.gif)|*.gif|TIFF (*.tif)|*.tif|TGA (*.tga)|*.tga|PDF (*.pdf)|*.pdf"
+                                "BMP (*.bmp)|*.bmp|GIF (*.gif)|*.gif|TIFF (*.tif)|*.tif|TGA (*.tga)|*.tga|PDF (*.pdf)|*.pdf|" &
+                                "ICO (*.ico)|*.ico|JPEG2000 (*.jp2)|*.jp2"
             SaveDialog.InitialDirectory = If(_OutputFolder,
                                              If(_InputFolder,
                                                 Environment.GetFolderPath(Environment.SpecialFolder.MyPictures)))
 
             ' Highlight the user's currently selected format in the filter dropdown
-            Dim SelectedFormatText As String = If(OutputFormatList.SelectedItem?.ToString(), "").ToLower()
+            Dim SelectedFormatText As String = ExtensionOf(OutputFormatList.SelectedItem?.ToString())
             ' SaveFileDialog.FilterIndex is one-based, so these numbers must follow the order of
-            ' the entries in Filter above. The first key found in the list text wins.
+            ' the entries in Filter above. The first key found in the entry's extension wins.
             Dim FormatIndexMap As New Dictionary(Of String, Integer) From {
                 {"jpg", 1}, {"jpeg", 1}, {"png", 2}, {"webp", 3}, {"avif", 4},
-                {"bmp", 5}, {"gif", 6}, {"tif", 7}, {"tiff", 7}, {"tga", 8}, {"pdf", 9}}
+                {"bmp", 5}, {"gif", 6}, {"tif", 7}, {"tiff", 7}, {"tga", 8}, {"pdf", 9}, {"ico", 10}, {"jp2", 11}}
             For Each Pair As KeyValuePair(Of String, Integer) In FormatIndexMap
                 If SelectedFormatText.Contains(Pair.Key) Then
                     SaveDialog.FilterIndex = Pair.Value
