@@ -40,15 +40,24 @@ Public Class ConvertTests
         Assert.Equal(2, VideoConvert.Describe(Copied).Streams.Count)
 
         Dim Encoded = Path.Combine(Clips, "small.mp4")
-        Dim Small As New VideoConvert.Options With {.Target = Encoded, .Video = VideoConvert.Treatment.Encode, .Quality = 40, .DropSubtitles = True}
+        Dim Small As New VideoConvert.Options With {.Target = Encoded, .Video = VideoConvert.Treatment.Encode, .Quality = 40, .DropSubtitles = True, .Audio = VideoConvert.Treatment.Drop}
         Assert.Contains("-crf 40", VideoConvert.Arguments(Clip, Small, Told, VideoConvert.ContainerOf(Encoded), Encoded))
         Assert.True(VideoConvert.Convert(Clip, Small))
         Assert.Empty(VideoConvert.Describe(Encoded).Subtitles)
+        Assert.Empty(VideoConvert.Describe(Encoded).Audio)
+        Dim Sound = Path.Combine(Clips, "sound.mkv")
+        Assert.True(VideoConvert.Convert(Clip, New VideoConvert.Options With {.Target = Sound, .Video = VideoConvert.Treatment.Drop}))
+        Assert.Empty(VideoConvert.Describe(Sound).Video)
+        Assert.Single(VideoConvert.Describe(Sound).Audio)
 
         Dim Srt = VideoConvert.SubtitleFileFor(Clip, Cues)
         Assert.Equal(Path.Combine(Clips, "clip.eng.srt"), Srt)
         Assert.True(VideoConvert.ExtractSubtitle(Clip, Cues, Srt))
         Assert.Contains("Hello from the cue", File.ReadAllText(Srt))
+        Dim Twice = Path.Combine(Clips, "twice.mkv")
+        MakeWithFfmpeg($"-i ""{Clip}"" -i ""{Clips}/cues.srt"" -map 0 -map 1 -c copy -c:s srt -metadata:s:s:1 language=eng ""{Twice}""")
+        Dim Both = VideoConvert.Describe(Twice).Subtitles.ToList()
+        Assert.NotEqual(VideoConvert.SubtitleFileFor(Twice, Both(0)), VideoConvert.SubtitleFileFor(Twice, Both(1)))
     End Sub
 
     <Fact>
@@ -95,6 +104,18 @@ Public Class ConvertTests
         Assert.Equal(Path.Combine(Folder, "photo.jpg"), Choice.Target)
         Assert.Equal(70, Choice.Quality)
         Assert.Equal("JPEG", PictureConvert.KindOf(Choice.Target).Caption)
+
+        Using WhenOpen(Of ConvertDialog)(Sub(Dialog)
+                                              Dim All = Everything(Dialog).ToList()
+                                              Dim Where = All.OfType(Of TextBox)().First(Function(T) T.Text.EndsWith(".png"))
+                                              Where.Focus()
+                                              Where.Text = Path.Combine(Folder, "mine.png")
+                                              All.OfType(Of ComboBox)().Single().SelectedItem = PictureConvert.KindOf("any.gif")
+                                              All.OfType(Of Button)().Single(Function(B) B.Text = "Convert").PerformClick()
+                                          End Sub)
+            Choice = ConvertDialog.Ask(Nothing, Picture)
+        End Using
+        Assert.Equal(Path.Combine(Folder, "mine.gif"), Choice.Target)
     End Sub
 
     <Fact>

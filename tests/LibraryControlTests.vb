@@ -29,6 +29,9 @@ Public Class LibraryControlTests
             Assert.True(Toggled > 0)
             Box.CloseAll()
             Assert.Empty(Box.OpenCaptions)
+            Host.Height = 250
+            Box.OpenAll()
+            Assert.True(Box.SectionNamed("One").Width <= Box.ClientSize.Width - SystemInformation.VerticalScrollBarWidth, Box.SectionNamed("One").Width.ToString())
         End Using
     End Sub
 
@@ -44,6 +47,18 @@ Public Class LibraryControlTests
             CType(Part("cmd_MoveRight"), Button).PerformClick()
             Assert.Contains("b", Builder.ChosenItems)
             Assert.DoesNotContain("b", Builder.AvailableItems)
+
+            ' A double-click moves the last item; a later press below the items and a move start no drag.
+            Dim Available = CType(Part("lst_Available"), ListBox)
+            Dim Mouse = Sub(Name As String, Where As Point) GetType(Control).GetMethod(Name, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).
+                            Invoke(Available, {New MouseEventArgs(MouseButtons.Left, 1, Where.X, Where.Y, 0)})
+            Mouse("OnMouseDown", Available.GetItemRectangle(1).Location + New Size(2, 2))
+            Available.SelectedIndex = 1
+            GetType(Control).GetMethod("OnDoubleClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(Available, {EventArgs.Empty})
+            Assert.Contains("c", Builder.ChosenItems)
+            Mouse("OnMouseDown", New Point(5, Available.ClientSize.Height - 2))
+            Mouse("OnMouseMove", New Point(60, Available.ClientSize.Height - 2))
+            Assert.Equal({"a"}, Builder.AvailableItems)
         End Using
     End Sub
 
@@ -126,6 +141,7 @@ Public Class LibraryControlTests
             List.SelectedIndex = List.Items.Count - 1
             Assert.NotEqual(FontStyle.Regular, Chosen)
             Assert.Equal(List.Items(List.Items.Count - 1).Tag, Chosen)
+            Assert.Equal(CType(List.Items(0), FontFileInfo).FontFamily.Name, CType(List.Items(0), FontFileInfo).Families(0).Name)
         End Using
     End Sub
 

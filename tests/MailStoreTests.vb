@@ -102,9 +102,15 @@ Public Class MailStoreTests
         Dim Name = MailStore.Named("/mail", Summary, Print, MailBasket.Inbox)
         Assert.StartsWith(Path.Combine("Messages", "2023", "12", "2023-12-31 2359"), Name)
         Assert.EndsWith("[" & Print.Substring(0, 8) & "].eml", Name)
+        Summary.FromName = New String("n"c, 40)
+        Summary.Subject = New String("s"c, 60)
+        Assert.EndsWith("[" & Print.Substring(0, 8) & "].eml", MailStore.Named("/mail", Summary, Print, MailBasket.Inbox))
         Assert.Equal(Path.Combine("Drafts", "2023-12-31 2359 [" & Print.Substring(0, 8) & "].eml"), MailStore.Named("/mail", New MailSummary With {.Received = Summary.Received}, Print, MailBasket.Drafts))
         Assert.Equal("Spam", MailStore.Folder(MailBasket.Spam))
         Assert.Equal("Messages", MailStore.Folder(MailBasket.Unknown))
+        Dim Ann As New KeyValuePair(Of String, String)("Ann", "ann@home.test")
+        Assert.Equal(MailAddresses.Written({Ann}), MailAddresses.Written({Ann, New KeyValuePair(Of String, String)("Bad", "bad@@home")}))
+        Assert.Contains("ann@home.test", MailAddresses.Written({Ann}))
     End Sub
 
 End Class

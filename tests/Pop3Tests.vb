@@ -117,12 +117,14 @@ Public Class Pop3Tests
         Dim Service As New Pop3Service With {.Host = "127.0.0.1", .Port = PlainPort, .UseSsl = False, .Username = "me", .Password = "secret"}
         Assert.True(Service.HasUids())
         Dim Listed = Service.FetchSummaries()
-        Dim Going = Listed.Where(Function(S) S.Subject <> "Two").Select(Function(S) S.Uid).ToList()
+        Dim Kept = Listed.Last()
+        Dim Going = Listed.Where(Function(S) S IsNot Kept).Select(Function(S) S.Uid).ToList()
         Dim Report = Service.DeleteMessages(Going)
         Assert.True(Report.Committed)
         Assert.Equal(2, Report.Asked.Count)
-        Assert.Equal({"Two"}, Service.FetchSummaries().Select(Function(S) S.Subject))
-        Assert.Contains("Hello about Two", Service.FetchBody(0))
+        Assert.Equal({Kept.Subject}, Service.FetchSummaries().Select(Function(S) S.Subject))
+        Assert.Contains("Hello about " & Kept.Subject, Service.FetchBody(0))
+        Assert.Contains("Hello about " & Kept.Subject, Service.FetchBody(Kept.ServerIndex, Kept.Uid))
     End Sub
 
     <Fact>
@@ -136,6 +138,11 @@ Public Class Pop3Tests
         Assert.Contains("localhost", Tls.GoodFor)
         Assert.InRange(Tls.Expires, Date.Now.AddDays(25), Date.Now.AddDays(31))
         Assert.Equal("localhost", Tls.Instead)
+        Shell("openssl", $"req -x509 -newkey rsa:2048 -nodes -days 30 -subj /CN=localhost/O=Zenratro -keyout ""{Folder}/bare.key"" -out ""{Folder}/bare.pem""")
+        Dim BarePort = FreePort()
+        Start("bare", $"ssl = required{vbLf}ssl_cert = <{Folder}/bare.pem{vbLf}ssl_key = <{Folder}/bare.key{vbLf}service pop3-login {{{vbLf} inet_listener pop3 {{{vbLf}  port = 0{vbLf} }}{vbLf} inet_listener pop3s {{{vbLf}  port = {BarePort}{vbLf}  ssl = yes{vbLf} }}{vbLf}}}")
+        WaitForPort(BarePort)
+        Assert.Equal("localhost", MailProbe.Knock("127.0.0.1", BarePort, True).Instead)
         Dim Closed = MailProbe.Knock("127.0.0.1", FreePort(), False)
         Assert.False(Closed.Reached)
         Assert.NotEqual("", Closed.Trouble)

@@ -197,9 +197,10 @@ Public Class CommandLineArgs
             Sb.Append("[" & Name & "]")
         Next
         For Each Pair In _Args
-            ' The InputFile entry repeats the first bracketed file, so it is left out. For
-            ' example, a.txt -v gives [a.txt], v=True.
-            If Pair.Key <> "InputFile" Then
+            ' When files were given, the InputFile entry repeats the first bracketed file, so it is
+            ' left out. For example, a.txt -v gives [a.txt], v=True, and -InputFile=a.txt alone
+            ' gives InputFile=a.txt.
+            If _InputFiles.Count = 0 OrElse Not Pair.Key.Equals("InputFile", StringComparison.OrdinalIgnoreCase) Then
                 If Sb.Length > 0 Then Sb.Append(", ")
                 Sb.Append(Pair.Key & "=" & Pair.Value)
             End If

@@ -101,9 +101,12 @@ Partial Public Class ConvertDialog
     End Sub
 
     Private Sub Browsed()
+        ' An empty or illegal name in the box leaves the dialog at its own folder and name.
+        Dim Folder As String = "", FileName As String = ""
+        Try : Folder = IO.Path.GetDirectoryName(Where.Text) : FileName = IO.Path.GetFileName(Where.Text) : Catch ex As Exception : End Try
         Using Picked As New SaveFileDialog With {
-        .Title = "Convert to", .InitialDirectory = IO.Path.GetDirectoryName(Where.Text),
-        .FileName = IO.Path.GetFileName(Where.Text),
+        .Title = "Convert to", .InitialDirectory = Folder,
+        .FileName = FileName,
         .Filter = String.Join("|", PictureConvert.Kinds.Select(Function(K) K.Caption & " (*" & K.Extension & ")|*" & K.Extension)),
         .OverwritePrompt = False} ' the overwrite is asked once, by OnFormClosing
             Dim One As PictureConvert.Kind = Chosen
@@ -125,8 +128,8 @@ Partial Public Class ConvertDialog
 
 #Region "Showing it"
 
-    ' on OK, no kind or an empty file keeps the dialog open; a file without a usable kind gets the
-    ' chosen kind's extension, and a file that would be replaced is confirmed first
+    ' on OK, no kind or an empty file keeps the dialog open; a file whose extension does not name
+    ' the chosen kind gets that kind's extension, and a file that would be replaced is confirmed first
     Protected Overrides Sub OnFormClosing(e As FormClosingEventArgs)
         MyBase.OnFormClosing(e)
         ' Cancel and closing from the title bar skip all checks.
@@ -134,8 +137,8 @@ Partial Public Class ConvertDialog
         Dim One As PictureConvert.Kind = Chosen, Target As String = Where.Text.Trim
         ' Setting e.Cancel keeps the dialog open so the user can correct the choice.
         If One Is Nothing OrElse Target = "" Then e.Cancel = True : Exit Sub
-        ' With a kind whose extension is .png, "photo" or "photo.txt" becomes "photo.png".
-        If PictureConvert.KindOf(Target) Is Nothing Then Target = IO.Path.ChangeExtension(Target, One.Extension) ' a name without a usable kind
+        ' With a kind whose extension is .png, "photo", "photo.txt" or "photo.jpg" becomes "photo.png".
+        If PictureConvert.KindOf(Target) IsNot One Then Target = IO.Path.ChangeExtension(Target, One.Extension) ' a name without the chosen kind
         ' A target equal to the source, ignoring case, is not confirmed. No is the default button,
         ' so pressing Enter does not overwrite.
         If IO.File.Exists(Target) AndAlso Not String.Equals(Target, Source, StringComparison.OrdinalIgnoreCase) AndAlso

@@ -164,6 +164,8 @@ Partial Public Class FoldBox
             One.SetOpenQuietly(Wanted.Contains(One.Caption))
         Next
         Column.ResumeLayout
+        ' The column may have gained or lost its scrollbar, so the widths are fitted again.
+        FitWidths()
         ' Raised even when no section changed state.
         RaiseEvent SectionToggled(Me, EventArgs.Empty)
     End Sub
@@ -177,6 +179,7 @@ Partial Public Class FoldBox
     End Sub
 
     Private Sub Section_Toggled(sender As Object, e As EventArgs)
+        FitWidths()
         RaiseEvent SectionToggled(Me, EventArgs.Empty)
     End Sub
 

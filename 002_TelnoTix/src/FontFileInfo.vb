@@ -68,8 +68,10 @@ Public Class FontFileInfo
         ' A file that loads without any family is rejected, so FontFamily is always set after
         ' construction.
         If MyFonts.Families.Length = 0 Then
+            MyFonts.Dispose()
             Throw New Exception("No font families found in file: " & MyInfo.FullName)
         End If
+        Families = MyFonts.Families
 
         ' Only the first family is kept, which matters for .ttc and .otc collections that hold
         ' several.

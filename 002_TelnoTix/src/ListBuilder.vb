@@ -114,6 +114,8 @@ Public Class ListBuilder
     End Sub
 
     Private Sub BeginDragFromList(Source As ListBox, E As MouseEventArgs)
+        ' Each press forgets the last one, so a later move never drags an item from it.
+        _pressedList = Nothing
         If E.Button <> MouseButtons.Left Then Return
 
         Dim Index As Integer = Source.IndexFromPoint(E.Location)
@@ -133,9 +135,11 @@ Public Class ListBuilder
         _dragSourceList = _pressedList
         _pressedList = Nothing
 
-        ' DoDragDrop does not return until the drop ends, so the DragDrop handlers run and reset
-        ' _dragSourceList inside this call.
+        ' DoDragDrop does not return until the drop ends, so the DragDrop handlers run inside this
+        ' call. A drag that is cancelled or dropped elsewhere runs neither, so the source is reset
+        ' here too, and a later drop from outside removes nothing.
         _dragSourceList.DoDragDrop(_dragSourceList.Items(_pressedIndex).ToString(), DragDropEffects.Move)
+        _dragSourceList = Nothing
     End Sub
 
     Private Sub lst_Available_DragEnter(Sender As Object, E As DragEventArgs) Handles lst_Available.DragEnter

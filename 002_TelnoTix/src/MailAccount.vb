@@ -259,6 +259,9 @@ Public Class MailAccount
     ''' <summary>Keeps <paramref name="Password"/> as the mailbox's password:
     ''' the same as <see cref="Credentials.Keep"/> of <see cref="Purpose"/>.</summary>
     Public Function Remember(ByVal Password As String) As Boolean
+        ' The Id is settled first, as Save does, so the password is kept under the name Save
+        ' writes.
+        If Me.Id = "" Then Me.Id = MailAccount.Fresh()
         Return Credentials.Keep(Me.Purpose, Password)
     End Function
 

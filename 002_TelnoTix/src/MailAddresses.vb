@@ -69,8 +69,11 @@ Public NotInheritable Class MailAddresses
                 If Not String.IsNullOrWhiteSpace(Pair.Value) Then
                     ' Pairs are read in the same order Named produces them: Key is the name, Value
                     ' is the address. A Nothing name becomes "", and pairs with a blank address
-                    ' are skipped.
-                    List.Add(CType(New MailboxAddress(If(Pair.Key, ""), Pair.Value.Trim()), InternetAddress))
+                    ' are skipped, as is a pair whose address MimeKit refuses, so the rest are kept.
+                    Try
+                        List.Add(CType(New MailboxAddress(If(Pair.Key, ""), Pair.Value.Trim()), InternetAddress))
+                    Catch ex As ParseException
+                    End Try
                 End If
             Next
             Return List.ToString()

@@ -130,7 +130,8 @@ Public NotInheritable Class MailProbe
                         Answer.GoodFor = Extension.Format(False).Replace("DNS Name=", "").Trim()
                     End If
                 Next
-                If Answer.GoodFor = "" Then Answer.GoodFor = Card.Subject
+                ' Without one, the subject's common name is the name the card speaks for.
+                If Answer.GoodFor = "" Then Answer.GoodFor = Card.GetNameInfo(X509NameType.DnsName, False)
             End Using
         Catch ex As Exception
         End Try
@@ -144,7 +145,8 @@ Public NotInheritable Class MailProbe
     ''' settles it. After that, the first usable name on the card itself.
     ''' </summary>
     Private Shared Function Better(ByVal Host As String, ByVal Answer As ProbeResult) As String
-        If Answer.Certified Then Return ""
+        ' A card made out to Host failed for another reason, which no other name mends.
+        If Answer.Certified OrElse Covered(Answer.GoodFor, Host) Then Return ""
 
         'The greeting is an unprotected paragraph: a name out of it promises nothing until the retry's handshake settles it.
         Dim Named As String = Announced(Answer.Greeting)

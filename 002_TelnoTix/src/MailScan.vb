@@ -134,6 +134,8 @@ Public Class MailScan
                 End If
             End If
         Catch ex As Exception
+            ' A list that failed partway is left out whole, not judged by half.
+            Book = Nothing
         End Try
         Return New MailJudgement(Known, Book).Filter
     End Function

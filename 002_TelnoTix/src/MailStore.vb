@@ -50,9 +50,10 @@ Public NotInheritable Class MailStore
         Dim What As String = Safe(Left_(If(Summary.Subject, ""), LongestSubject))
 
         ' Tries shorter names until Root plus the name fits in 240 characters: first dropping the
-        ' subject, then the sender too.
+        ' subject, then the sender too. A name over 110 characters is cut before its tag, so the
+        ' tag always stays.
         For Each Attempt As String In New String() {Join_(Stamp, Who, What, Tag), Join_(Stamp, Who, "", Tag), Join_(Stamp, "", "", Tag)}
-            Dim Base As String = System.IO.Path.Combine(Box, Sub_, Left_(Attempt, LongestBase) & Suffix)
+            Dim Base As String = System.IO.Path.Combine(Box, Sub_, Left_(Attempt.Substring(0, Attempt.Length - Tag.Length), LongestBase - Tag.Length - 1) & " " & Tag & Suffix)
             Dim Long_ As String
             Try
                 Long_ = System.IO.Path.Combine(Root, Base)

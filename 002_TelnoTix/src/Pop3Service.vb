@@ -45,16 +45,22 @@ Public Class Pop3Service
     End Function
 
     ''' <summary>
-    ''' The caller owns the returned client and must disconnect and dispose it.
+    ''' The caller owns the returned client and must disconnect and dispose it. A failed connect
+    ''' or login disposes it here.
     ''' </summary>
     Private Function Connected() As Pop3Client
         Dim Client As New Pop3Client()
-        ' With UseSsl off, TLS is used only if the server offers STARTTLS; otherwise the
-        ' session runs unencrypted.
-        Client.Connect(Host, Port,
-                       If(UseSsl, SecureSocketOptions.SslOnConnect,
-                                  SecureSocketOptions.StartTlsWhenAvailable))
-        Client.Authenticate(Username, Password)
+        Try
+            ' With UseSsl off, TLS is used only if the server offers STARTTLS; otherwise the
+            ' session runs unencrypted.
+            Client.Connect(Host, Port,
+                           If(UseSsl, SecureSocketOptions.SslOnConnect,
+                                      SecureSocketOptions.StartTlsWhenAvailable))
+            Client.Authenticate(Username, Password)
+        Catch
+            Client.Dispose()
+            Throw
+        End Try
         Return Client
     End Function
 
@@ -171,8 +177,11 @@ Public Class Pop3Service
     ''' the HTML part stripped of its tags.
     ''' </summary>
     ''' <param name="ServerIndex">The message's number on the server.</param>
-    Public Function FetchBody(ServerIndex As Integer) As String
+    ''' <param name="Uid">The message's UID, when known. A summary's number holds only for the
+    ''' session that read it, so the UID finds the message's current number.</param>
+    Public Function FetchBody(ServerIndex As Integer, Optional Uid As String = "") As String
         Using Client = Connected()
+            If Uid <> "" Then ServerIndex = Whereabouts(Client, Uid)
             ' This downloads the whole message, attachments included, although only text is
             ' returned.
             Dim Message = Client.GetMessage(ServerIndex)

@@ -84,8 +84,9 @@ Public Class Settings
                 If lastError IsNot Nothing Then Throw lastError
             Finally
                 ' Runs on failure too. Restores the original attributes, except that desktop.ini
-                ' always gets ReadOnly, Hidden and System.
-                File.SetAttributes(SavePath, GetPostSaveAttributes(originalAttributes))
+                ' always gets ReadOnly, Hidden and System. A file that was never made has none,
+                ' and the real error stands.
+                If File.Exists(SavePath) Then File.SetAttributes(SavePath, GetPostSaveAttributes(originalAttributes))
             End Try
 
             ' Reached only after a successful write.

@@ -346,20 +346,19 @@ Public Module SuperImages
     End Sub
 
     Public Sub CopyResized(aFile As FileInfo, TargetPath As String, NewHeight As Short, NewWidth As Short, Optional RetainProperties As Boolean = True, Optional Stretch As Boolean = False)
-        ' Image.FromFile keeps the file open until OldImage is disposed below.
-        Dim OldImage As Image = Image.FromFile(aFile.FullName)
-        Dim NewImage As Image = ScaleImage(OldImage, NewHeight, NewWidth, Stretch)
-        If RetainProperties Then
-            Dim SourceProperties As New ImageProperties(OldImage)
-            ' This runs before Save so that whatever it sets on NewImage is present when the file
-            ' is written.
-            SourceProperties.CloneTo(New ImageProperties(NewImage))
-        End If
-        ' The output is always encoded as JPEG, whatever TargetPath ends with. Every ".jpeg" in
-        ' the path, not only the extension, becomes ".jpg".
-        NewImage.Save(TargetPath.Replace(".jpeg", ".jpg"), ImageFormat.Jpeg)
-        OldImage.Dispose()
-        NewImage.Dispose()
+        ' Image.FromFile keeps the file open until OldImage is disposed at End Using, which a
+        ' failed Save reaches too.
+        Using OldImage As Image = Image.FromFile(aFile.FullName), NewImage As Image = ScaleImage(OldImage, NewHeight, NewWidth, Stretch)
+            If RetainProperties Then
+                Dim SourceProperties As New ImageProperties(OldImage)
+                ' This runs before Save so that whatever it sets on NewImage is present when the
+                ' file is written.
+                SourceProperties.CloneTo(New ImageProperties(NewImage))
+            End If
+            ' The output is always encoded as JPEG, whatever TargetPath ends with. Every ".jpeg"
+            ' in the path, not only the extension, becomes ".jpg".
+            NewImage.Save(TargetPath.Replace(".jpeg", ".jpg"), ImageFormat.Jpeg)
+        End Using
     End Sub
 
     Public Function ScaleImage(OldImage As Image, TargetHeight As Integer, TargetWidth As Integer, Optional Stretch As Boolean = False) As Image

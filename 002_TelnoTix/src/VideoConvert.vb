@@ -332,9 +332,10 @@ Public NotInheritable Class VideoConvert
         For Each SubtitleFile In Options.AddedSubtitles                                                                    'ffmpeg takes a subtitle file as an input just fine
             A.Add("-i """ & SubtitleFile & """")
         Next
-        A.Add("-map 0:v")
+        ' A dropped kind is not mapped, so it is left out of the new file.
+        If Options.Video <> Treatment.Drop Then A.Add("-map 0:v")
         ' The ? lets a file without audio convert instead of failing on an empty map.
-        A.Add("-map 0:a?")
+        If Options.Audio <> Treatment.Drop Then A.Add("-map 0:a?")
         If Not Options.DropSubtitles AndAlso Told IsNot Nothing Then
             For Each S In Told.Subtitles
                 If Options.KeptSubtitles.Contains(S.Index) Then A.Add("-map 0:" & S.Index)
@@ -432,6 +433,10 @@ Public NotInheritable Class VideoConvert
         ' suffix and later ones are numbered from 2, e.g. ordinal 2 gives "movie.3.srt".
         If Stream.Language <> "" Then
             Suffix = "." & Stream.Language
+            ' A language an earlier subtitle stream of the file carries too gets the number as
+            ' well, e.g. "movie.eng.2.srt", so the two files stay apart.
+            Dim Told As Description = Describe(Source)
+            If Told IsNot Nothing AndAlso Told.Subtitles.Any(Function(S) S.Language = Stream.Language AndAlso S.Ordinal < Stream.Ordinal) Then Suffix &= "." & (Stream.Ordinal + 1)
         ElseIf Stream.Ordinal > 0 Then
             Suffix = "." & (Stream.Ordinal + 1)
         Else

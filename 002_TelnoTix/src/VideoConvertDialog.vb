@@ -249,9 +249,12 @@ Public Class VideoConvertDialog : Inherits Form
 #Region "  Files "
 
   Private Sub Browsed()
+    ' An empty or illegal name in the box leaves the dialog at its own folder and name.
+    Dim Folder As String = "", FileName As String = ""
+    Try : Folder = System.IO.Path.GetDirectoryName(Where.Text) : FileName = System.IO.Path.GetFileName(Where.Text) : Catch ex As Exception : End Try
     Using Where_ As New SaveFileDialog With
-          {.Title = "Convert to", .InitialDirectory = System.IO.Path.GetDirectoryName(Where.Text),
-           .FileName = System.IO.Path.GetFileName(Where.Text),
+          {.Title = "Convert to", .InitialDirectory = Folder,
+           .FileName = FileName,
            .Filter = String.Join("|", VideoConvert.Containers.Select(Function(C As VideoConvert.Container) C.Caption & "|*" & C.Extension)),
            .OverwritePrompt = False}
       ' FilterIndex is 1-based. The filter was built in Containers order, so IndexOf + 1 selects
@@ -520,6 +523,7 @@ Public Class VideoConvertDialog : Inherits Form
                 End Sub, TokenHere))
     Catch ex As Exception
       OK = False
+      VideoConvert.LastComplaint = ex.Message
     End Try
 
     ' Execution resumes here on the UI thread, but the form may already be disposed.
