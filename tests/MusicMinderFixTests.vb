@@ -51,6 +51,22 @@ Public Class MusicMinderFixTests
         Assert.Equal(AlbumOutcome.AlreadyTagged, Classical.Outcome)
         Assert.Equal("silence left alone: classical", Classical.Fixes(0).Note)
         Assert.InRange(Duration(Path.Combine(Root, "Classical", "a.flac")), 4.8, 5.2)
+
+        ' A run stopped while a track is rewritten leaves no temp file beside it.
+        Dim Slow = Path.Combine(Root, "Slow")
+        Directory.CreateDirectory(Slow)
+        MakeWithFfmpeg("-f lavfi -i anullsrc=r=44100:cl=stereo:d=1 -f lavfi -i sine=frequency=440:duration=120 " &
+                       $"-filter_complex ""[1:a]aformat=channel_layouts=stereo[t];[0:a][t]concat=n=2:v=0:a=1"" ""{Path.Combine(Slow, "a.flac")}""")
+        Dim Stop_ As New Threading.CancellationTokenSource()
+        Dim Watch = Task.Run(Sub()
+                                 Do Until Directory.GetFiles(Slow, "*musicminder-tmp*").Any() OrElse Stop_.IsCancellationRequested
+                                     Threading.Thread.Sleep(5)
+                                 Loop
+                                 Stop_.Cancel()
+                             End Sub)
+        Call New NormalizeJob(Tool, New ScanOptions With {.Action = TagAction.LeaveTags, .StripSilence = True}, Audio).Run({Slow}, New Recorder(Of JobUpdate), Stop_.Token)
+        Watch.Wait()
+        Assert.Empty(Directory.GetFiles(Slow, "*musicminder-tmp*"))
     End Sub
 
     <Fact>
@@ -58,10 +74,12 @@ Public Class MusicMinderFixTests
         Dim Root = ScratchFolder()
         MakeWithFfmpeg($"-f lavfi -i sine=frequency=440:duration=2 -ac 2 ""{Path.Combine(Root, "same.flac")}""")
         MakeWithFfmpeg($"-f lavfi -i sine=frequency=440:duration=2 -f lavfi -i sine=frequency=1500:duration=2 -filter_complex amerge=inputs=2 ""{Path.Combine(Root, "wide.flac")}""")
+        MakeWithFfmpeg($"-f lavfi -i sine=frequency=440:duration=2 -af ""pan=5.1(side)|FL=c0|FR=c0|FC=c0|LFE=c0|SL=0.3*c0|SR=0.6*c0"" ""{Path.Combine(Root, "surround.flac")}""")
         Dim Result = Run(Root, New ScanOptions With {.Action = TagAction.LeaveTags, .FoldMono = True}).Single()
         Assert.Equal("1 folded to mono", Result.FixSummary)
         Assert.Equal(1, Channels(Path.Combine(Root, "same.flac")))
         Assert.Equal(2, Channels(Path.Combine(Root, "wide.flac")))
+        Assert.Equal(6, Channels(Path.Combine(Root, "surround.flac")))
     End Sub
 
     <Fact>

@@ -13,11 +13,11 @@ Public Class MusicMinderTests
         Return Root
     End Function
 
-    Private Shared Function Run(Root As String, Options As ScanOptions) As List(Of JobUpdate)
+    Private Shared Function Run(Root As String, Options As ScanOptions, Optional Audio As Ffmpeg = Nothing) As List(Of JobUpdate)
         Dim Tool = RsGain.At(RsGainStandIn())
         Assert.NotNull(Tool)
         Dim Updates As New Recorder(Of JobUpdate)
-        Call New NormalizeJob(Tool, Options, Nothing).Run({Root}, Updates, Threading.CancellationToken.None)
+        Call New NormalizeJob(Tool, Options, Audio).Run({Root}, Updates, Threading.CancellationToken.None)
         Return Updates.Updates
     End Function
 
@@ -51,6 +51,11 @@ Public Class MusicMinderTests
 
         Dim Again = Results(Run(Root, Options)).Single()
         Assert.Equal(AlbumOutcome.AlreadyTagged, Again.Outcome)
+        Options.FoldMono = True
+        Dim Looked = Run(Root, Options, Ffmpeg.At("/usr/bin/ffmpeg"))
+        Assert.Single(Looked, Function(U) U.Kind = JobUpdate.Kinds.AlbumStarted)
+        Assert.Equal(2, Results(Looked).Single().Fixes.Count)
+        Options.FoldMono = False
 
         Options.Action = TagAction.RemoveTags
         Options.PreserveDates = True

@@ -63,6 +63,13 @@ Public Class MusicMinderToolTests
                 Assert.Equal("rsgain 3.6 is the latest.", RsGainUpdater.CheckAsync(Found, Registry, Force:=True).Result.Message)
                 Dim Again = RsGainUpdater.CheckAsync(Found, Registry, Refetch:=True).Result
                 Assert.NotNull(Again.Installed)
+                Dim Listed = Path.Combine(Served, $"rsgain-{Found.Version}-win64.zip")
+                File.Delete(Listed)
+                Using Broken = IO.Compression.ZipFile.Open(Listed, IO.Compression.ZipArchiveMode.Create), Text As New StreamWriter(Broken.CreateEntry($"rsgain-{Found.Version}-win64/rsgain.exe").Open())
+                    Text.Write("not a program")
+                End Using
+                Assert.EndsWith($"still using {Found.Version}.", RsGainUpdater.CheckAsync(Found, Registry, Refetch:=True).Result.Message)
+                Assert.NotNull(RsGain.At(Found.ExePath))
 
                 Environment.SetEnvironmentVariable("MUSICMINDER_RSGAIN_RELEASES", $"http://127.0.0.1:{FreePort()}/latest.json")
                 Assert.StartsWith("Could not check for a newer rsgain: ", RsGainUpdater.CheckAsync(Found, Registry, Force:=True).Result.Message)

@@ -158,10 +158,11 @@ Public Class AudioFixer
         ProbedAlac = Stream.Groups(1).Value.Equals("alac", StringComparison.OrdinalIgnoreCase)
 
         ' "mono" gives 1 and "stereo" gives 2. "N channels" gives N. Other layout text such as
-        ' "5.1(side)" falls through to 2.
+        ' "5.1(side)" gives the sum of its numbers, 6.
         R.Channels = If(Stream.Groups(3).Value = "mono", 1,
                      If(Stream.Groups(3).Value = "stereo", 2,
-                     If(Stream.Groups(4).Success, Integer.Parse(Stream.Groups(4).Value), 2)))
+                     If(Stream.Groups(4).Success, Integer.Parse(Stream.Groups(4).Value),
+                        Stream.Groups(3).Value.Split("("c)(0).Split("."c).Sum(Function(Part) Integer.Parse(Part)))))
 
         Dim Dur = DurationLine.Match(Output)
 
@@ -271,33 +272,42 @@ Public Class AudioFixer
 
         Args.Add(TempPath)
 
-        ' Until the Move, the original is never touched. Every failure deletes the temp file
-        ' and throws.
-        If Tool.Run(Args, Nothing, Token).Item1 <> 0 OrElse Not IO.File.Exists(TempPath) Then
+        ' Until the Move, the original is never touched. Every failure, a cancel included,
+        ' deletes the temp file and throws.
+        Try
 
-            Try
+            If Tool.Run(Args, Nothing, Token).Item1 <> 0 OrElse Not IO.File.Exists(TempPath) Then
+
+                Try
+                    IO.File.Delete(TempPath)
+                Catch
+                End Try
+
+                Throw New Exception("ffmpeg failed to write it")
+
+            End If
+
+            If New IO.FileInfo(TempPath).Length < 1024 Then
+
                 IO.File.Delete(TempPath)
-            Catch
-            End Try
+                Throw New Exception("the result was empty")
 
-            Throw New Exception("ffmpeg failed to write it")
+            End If
 
-        End If
+            ' The result is fully decoded once before it may replace the original.
+            If Tool.Run({"-i", TempPath, "-vn", "-f", "null", "-"}, Nothing, Token).Item1 <> 0 Then
 
-        If New IO.FileInfo(TempPath).Length < 1024 Then
+                IO.File.Delete(TempPath)
+                Throw New Exception("the result would not play")
 
-            IO.File.Delete(TempPath)
-            Throw New Exception("the result was empty")
+            End If
 
-        End If
-
-        ' The result is fully decoded once before it may replace the original.
-        If Tool.Run({"-i", TempPath, "-vn", "-f", "null", "-"}, Nothing, Token).Item1 <> 0 Then
+        Catch Ex As OperationCanceledException
 
             IO.File.Delete(TempPath)
-            Throw New Exception("the result would not play")
+            Throw
 
-        End If
+        End Try
 
         ' The date is read before the Move replaces the file.
         Dim Stamp = IO.File.GetLastWriteTime(FullPath)

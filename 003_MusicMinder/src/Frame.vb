@@ -13,6 +13,7 @@ Public Class Frame
     Private Tool As RsGain                              'Where rsgain.exe is
     Private Audio As Ffmpeg                             'Where ffmpeg is, if anywhere
     Private Canceller As Threading.CancellationTokenSource   'Non-nothing while a run is going
+    Private Fetching As Boolean                         'True while ffmpeg is downloaded before a run
 
     Private RunStarted As Date                          'When the current run began
     Private LastLogPath As String                       'The log the last run left
@@ -91,7 +92,9 @@ Public Class Frame
         StartButton.Enabled = False
         BrowseButton.Enabled = False
         StatusLabel.ForeColor = SystemColors.GrayText
+        Fetching = True
         Dim Fetched = Await Ffmpeg.DownloadAsync(New Progress(Of String)(Sub(Text) StatusLabel.Text = Text), Threading.CancellationToken.None)
+        Fetching = False
         BrowseButton.Enabled = True
         ' A missing tool means failure. Item2 carries the message whether or not the download
         ' worked.
@@ -214,9 +217,9 @@ Public Class Frame
     End Sub
 
     Private Sub UpdateStartButton()
-        ' Start needs a folder, a located rsgain and no run in progress. StartButton_Click repeats
-        ' the same guard.
-        StartButton.Enabled = (Roots.Count > 0 AndAlso Tool IsNot Nothing AndAlso Not Running)
+        ' Start needs a folder, a located rsgain and no run or ffmpeg download in progress.
+        ' StartButton_Click repeats the same guard.
+        StartButton.Enabled = (Roots.Count > 0 AndAlso Tool IsNot Nothing AndAlso Not Running AndAlso Not Fetching)
     End Sub
 
     'The options, shown and read ----------------------------
@@ -304,7 +307,7 @@ Public Class Frame
     'Running ----------------------------------------------
 
     Private Async Sub StartButton_Click(sender As Object, e As EventArgs) Handles StartButton.Click
-        If Running OrElse Roots.Count = 0 OrElse Tool Is Nothing Then Exit Sub
+        If Running OrElse Fetching OrElse Roots.Count = 0 OrElse Tool Is Nothing Then Exit Sub
         ReadOptions()
         ' ffmpeg is needed only when audio is actually rewritten, and never in preview.
         If Options.ChangesAudio AndAlso Not Options.PreviewOnly Then

@@ -220,17 +220,21 @@ Public Class NormalizeJob
                 Summary.AlreadyTagged += 1
 
                 ' An album already properly tagged gets nothing from this run
-                ' -- so it is skipped, and it is never handed to rsgain.
+                ' -- so it is skipped, and it is never handed to rsgain. One whose
+                ' audio was looked at was started above, and keeps its fix notes.
                 WriteLog($"SKIP: {Album.Folder}  (already tagged, {Album.TrackCount} tracks)")
-                Report.Report(New JobUpdate With {.Kind = JobUpdate.Kinds.AlbumStarted, .Index = Index,
-                                                  .Total = Albums.Count, .Album = Album})
+                If Fixes Is Nothing Then
+                    Report.Report(New JobUpdate With {.Kind = JobUpdate.Kinds.AlbumStarted, .Index = Index,
+                                                      .Total = Albums.Count, .Album = Album})
+                End If
+                Dim Skipped As New AlbumResult With {.Album = Album,
+                                                     .Outcome = AlbumOutcome.AlreadyTagged,
+                                                     .TracksSkipped = Album.TrackCount,
+                                                     .Quality = QualityNote,
+                                                     .CreditsFixed = CreditsFixed}
+                If Fixes IsNot Nothing Then Skipped.Fixes.AddRange(Fixes)
                 Report.Report(New JobUpdate With {.Kind = JobUpdate.Kinds.AlbumFinished, .Index = Index,
-                                                  .Total = Albums.Count,
-                                                  .Result = New AlbumResult With {.Album = Album,
-                                                                                  .Outcome = AlbumOutcome.AlreadyTagged,
-                                                                                  .TracksSkipped = Album.TrackCount,
-                                                                                  .Quality = QualityNote,
-                                                                                  .CreditsFixed = CreditsFixed}})
+                                                  .Total = Albums.Count, .Result = Skipped})
             Else
                 Dim Album2 = Album
 

@@ -150,6 +150,9 @@ Public Class RsGainUpdater
             If Found Is Nothing Then Return Nothing
 
             Dim Contents As String = Path.GetDirectoryName(Found)
+            ' The fresh copy is tried where it was unpacked, so one that fails leaves the working
+            ' copy of the same version in place.
+            If RsGain.At(Found, "chosen") Is Nothing Then Return Nothing
             If Directory.Exists(Folder) Then Directory.Delete(Folder, True)
             Directory.Move(Contents, Folder)
 
