@@ -256,8 +256,8 @@ Public Class Frame
 
         ' Populate bit-depth slider (16-bit enabled only when the source has
         ' real depth to offer and the output format stores 16-bit images).
-        val_BitDepth.Items.Add(New Slider.SliderItem(1, "8-bit"))
-        val_BitDepth.Items.Add(New Slider.SliderItem(2, "16-bit"))
+        val_BitDepth.Items.Add(New Slider.SliderItem(BitDepths.Bit8, "8-bit"))
+        val_BitDepth.Items.Add(New Slider.SliderItem(BitDepths.Bit16, "16-bit"))
         val_BitDepth.ShowTicks = True
         val_BitDepth.ShowTickLabels = True
         UpdateBitDepthRange()
@@ -287,16 +287,13 @@ Public Class Frame
             .SetToolTip(OutputFormatList, "Choose the output file format")
             .SetToolTip(val_Quality, "Compression quality (higher = better quality, larger file)")
             .SetToolTip(val_BitDepth, "Color depth per channel. 16-bit is offered when the source has more than 8 bits per channel and the format stores 16 (PNG, TIFF, JPEG2000).")
-            .SetToolTip(val_Quality, "Compression quality (higher = better quality, larger file)")
             .SetToolTip(AspectRatioList, "Choose an aspect ratio or target size for cropping/resizing")
             .SetToolTip(chk_Fit, "Resize to fit within the target dimensions (no pixels lost)")
             .SetToolTip(chk_Fill, "Resize to fill the target dimensions, cropping the excess")
             .SetToolTip(CropOrientation, "When filling, choose which part of the image to keep")
             .SetToolTip(CustomWidthBox, "Target width in pixels")
             .SetToolTip(CustomHeightBox, "Target height in pixels")
-            .SetToolTip(val_Hue, "Shift the color hue of the image")
             .SetToolTip(val_Hue, "Adjust color hue")
-            .SetToolTip(val_Saturation, "Adjust color saturation (left = less color, right = more)")
             .SetToolTip(val_Saturation, "Adjust color saturation")
             .SetToolTip(chk_Grayscale, "Convert the image to grayscale (sets saturation to zero)")
             .SetToolTip(ConvertButton, "Convert and save to the same folder as the original")
@@ -391,8 +388,8 @@ Public Class Frame
         If Args.Has("Width") OrElse Args.Has("Height") Then
             ' Capped at the NumericUpDown maximum of 10000, since a larger Value throws. Zero,
             ' negative or missing values leave the box as it is.
-            Dim TargetWidth As Integer = Math.Min(10000, Args.IntValue("Width", 0))
-            Dim TargetHeight As Integer = Math.Min(10000, Args.IntValue("Height", 0))
+            Dim TargetWidth As Integer = Math.Min(ConversionSettings.MaxDimension, Args.IntValue("Width", 0))
+            Dim TargetHeight As Integer = Math.Min(ConversionSettings.MaxDimension, Args.IntValue("Height", 0))
             If TargetWidth > 0 Then CustomWidthBox.Value = TargetWidth
             If TargetHeight > 0 Then CustomHeightBox.Value = TargetHeight
             If TargetWidth > 0 AndAlso TargetHeight > 0 AndAlso AspectRatioList.Items.Contains("Fixed Size") Then
@@ -709,12 +706,12 @@ Public Class Frame
         _SyncingBitDepth = True
         Try
             For Each Item As Slider.SliderItem In val_BitDepth.Items
-                If Item.Value = 2 Then Item.Enabled = Has16
+                If Item.Value = BitDepths.Bit16 Then Item.Enabled = Has16
             Next
             ' _WantedBitDepth is left untouched, so a 16-bit wish returns on switching back to a
             ' format that stores it. Stop 1 is 8-bit and stop 2 is 16-bit; the display shows the
             ' stop times 8.
-            val_BitDepth.Value = If(Has16 AndAlso _WantedBitDepth > 8, 2, 1)
+            val_BitDepth.Value = If(Has16 AndAlso _WantedBitDepth > 8, BitDepths.Bit16, BitDepths.Bit8)
             val_BitDepth.ValueDisplay = (val_BitDepth.Value * 8).ToString() & "-bit"
             val_BitDepth.Invalidate()
         Finally
@@ -1284,7 +1281,7 @@ Public Class Frame
             If String.Equals(Entry, Wanted, StringComparison.OrdinalIgnoreCase) Then Return Entry
         Next
 
-        ' "W:H" or "W by H" for an exact aspect ratio
+        ' "W:H" for an exact aspect ratio
         Dim RatioWidth As Integer, RatioHeight As Integer
         If ConversionSettings.TryParseRatio(Wanted, RatioWidth, RatioHeight) Then
             Return Wanted
@@ -1598,7 +1595,7 @@ Public Class Frame
     ' ===== Display the about message =====
     Private Sub cmd_About_Click(sender As Object, e As EventArgs) Handles cmd_About.Click
         Dim MsgAppNameVersion As String = "Aspecta " & System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString()
-        Dim MsgImageMagickNET As String = "Powered by ImageMagick " & MagickNET.Version & Chr(13) & Chr(10) & "TelnoTix " & LibVersion.GetLibraryVersion()
+        Dim MsgImageMagickNET As String = "Powered by ImageMagick " & MagickNET.Version & vbCrLf & "TelnoTix " & LibVersion.GetLibraryVersion()
         SuperMessages.AboutBox(Me, "Aspecta", MsgAppNameVersion, "by Morgan Sample", MsgImageMagickNET,
                                                         IO.Path.Combine(Application.StartupPath, "AboutLogo.png"))
     End Sub
