@@ -190,7 +190,7 @@ Public Class ConversionSettings
 
     ''' <summary>The inspector variables - crop/resize, chroma, grayscale.</summary>
     Public Sub ApplyLook(Img As MagickImage, Optional Log As Action(Of String) = Nothing)
-        ' 0. Resize and/or crop
+        ' Resize and/or crop
         ApplyCropResize(Img, Log)
 
         ' Modulate: Brightness, Saturation, Hue - saturation clamps at the grayscale stop

@@ -184,11 +184,11 @@ Friend Module Program
 
             Using Img = New MagickImage(InputPath)
                 Console.WriteLine($"Loaded: {IO.Path.GetFileName(InputPath)} ({Img.Width}x{Img.Height})")
-                Dim LetterCase = IO.Path.GetExtension(OutputPath)
+                Dim OutputExt = IO.Path.GetExtension(OutputPath)
                 ' Settings is shared by every file of a batch, so the format taken from the output
                 ' path here also applies to the files after it. An unknown extension gives Nothing
                 ' and keeps the saved format.
-                Settings.OutputExtension = If(ConversionSettings.NormalizeExtension(LetterCase),
+                Settings.OutputExtension = If(ConversionSettings.NormalizeExtension(OutputExt),
                 Settings.OutputExtension)
                 ' Returns whether the bit depth had to be capped. Progress messages go to the
                 ' console.
