@@ -127,8 +127,8 @@ Public Module SuperColors
     ''' </remarks>
     Public Function ToHCL(c As Color) As HclColor
         ' RgbToLch returns L, C, H, while HclColor takes hue first, hence the reordering.
-        Dim lab = ColorMath.RgbToLch(c) ' (L, C, H)
-        Return New HclColor(lab.H, lab.C, lab.L)
+        Dim lch = ColorMath.RgbToLch(c) ' (L, C, H)
+        Return New HclColor(lch.H, lch.C, lch.L)
     End Function
 
     ''' <summary>
@@ -189,21 +189,20 @@ Public Module SuperColors
         Dim adjusted As Double
         If amount < 0.5 Then
             ' [0 .. 50%)  => [White .. HSL Color]
-            Dim hue As Double = amount / 0.5 ' [0 .. 1)
-            ' Here hue holds a 0..1 fraction, not an angle. For example, L 0.4 at 25% gives 0.4 +
-            ' 0.6 * 0.5 = 0.7.
-            adjusted = l + (1 - l) * (1 - hue)
+            Dim fraction As Double = amount / 0.5 ' [0 .. 1)
+            ' For example, L 0.4 at 25% gives 0.4 + 0.6 * 0.5 = 0.7.
+            adjusted = l + (1 - l) * (1 - fraction)
         ElseIf amount > 0.5 Then
             ' (50% ... 100%] => [HSL Color .. Black]
-            Dim hue As Double = (amount - 0.5) / 0.5  ' (0 .. 1]
+            Dim fraction As Double = (amount - 0.5) / 0.5  ' (0 .. 1]
             ' For example, L 0.4 at 75% gives 0.4 * 0.5 = 0.2.
-            adjusted = l * (1 - hue)
+            adjusted = l * (1 - fraction)
         Else ' 50% = unchanged (natural)
             adjusted = l
         End If
         Dim rgb = ColorMath.HslToRgb(h, s, ColorMath.Clamp01(adjusted))
         ' Hue and saturation pass through unchanged, and the original alpha is kept.
-        Return Color.FromArgb(CInt(c.A), CInt(rgb.R), CInt(rgb.G), CInt(rgb.B))
+        Return Color.FromArgb(c.A, rgb.R, rgb.G, rgb.B)
     End Function
     ''' <summary>
     ''' Lightens the color by moving its L (luminance) component in the HSL
@@ -214,7 +213,7 @@ Public Module SuperColors
         Dim hsl = ToHSL(c)
         ' Moves a fraction of the remaining distance to white: L 0.4 with amount 0.5 gives 0.7.
         Dim newL As Double = hsl.L + (1 - hsl.L) * ColorMath.Clamp01(amount)
-        Return FromHSL(New HslColor(hsl.H, hsl.S, newL), CInt(c.A))
+        Return FromHSL(New HslColor(hsl.H, hsl.S, newL), c.A)
     End Function
 
     ''' <summary>
@@ -226,7 +225,7 @@ Public Module SuperColors
         Dim hsl = ToHSL(c)
         ' Scales L towards zero: L 0.4 with amount 0.5 gives 0.2.
         Dim newL As Double = hsl.L * (1 - ColorMath.Clamp01(amount))
-        Return FromHSL(New HslColor(hsl.H, hsl.S, newL), CInt(c.A))
+        Return FromHSL(New HslColor(hsl.H, hsl.S, newL), c.A)
     End Function
 
     ''' <summary>
@@ -237,7 +236,7 @@ Public Module SuperColors
     Public Function RotateHue(c As Color, degrees As Double) As Color
         Dim hsl = ToHSL(c)
         ' The sum may fall outside 0..360, and wrapping it is left to the HslColor constructor.
-        Return FromHSL(New HslColor(hsl.H + degrees, hsl.S, hsl.L), CInt(c.A))
+        Return FromHSL(New HslColor(hsl.H + degrees, hsl.S, hsl.L), c.A)
     End Function
 
 
@@ -250,7 +249,7 @@ Public Module SuperColors
         ' amount itself is unchecked and only the sum is clamped, so any amount of 1 or more gives
         ' full saturation.
         Dim newS = ColorMath.Clamp01(hsl.S + amount)
-        Return FromHSL(New HslColor(hsl.H, newS, hsl.L), CInt(c.A))
+        Return FromHSL(New HslColor(hsl.H, newS, hsl.L), c.A)
     End Function
 
     ''' <summary>
@@ -296,7 +295,7 @@ Public Module SuperColors
     ''' </summary>
     Public Function Invert(c As Color) As Color
         ' 255 minus a byte stays within 0..255, so no clamping is needed.
-        Return Color.FromArgb(CInt(c.A), 255 - CInt(c.R), 255 - CInt(c.G), 255 - CInt(c.B))
+        Return Color.FromArgb(c.A, 255 - c.R, 255 - c.G, 255 - c.B)
     End Function
 
     ''' <summary>
@@ -309,7 +308,7 @@ Public Module SuperColors
         ' not match WCAG luminance. Pure green gives 0.7152 * 255, stored as 182.
         Dim luma As Integer = ColorMath.ClampByte(
             CInt(0.2126 * c.R + 0.7152 * c.G + 0.0722 * c.B))
-        Return Color.FromArgb(CInt(c.A), luma, luma, luma)
+        Return Color.FromArgb(c.A, luma, luma, luma)
     End Function
 
     ' -------------------------------------------------------------------------
@@ -451,7 +450,7 @@ Public Module SuperColors
         If minContrast < 1.0 Then minContrast = 1.0
         If maxIterations < 1 Then maxIterations = 1
 
-        Dim origAlpha As Integer = CInt(textColor.A)
+        Dim origAlpha As Integer = textColor.A
         ' Opaque point of reference used for contrast evaluation (alpha-composite of textColor over background).
         Dim effective As Color =
             If(origAlpha = 255, textColor, CompositeOver(background, textColor))

@@ -42,7 +42,7 @@ Public NotInheritable Class MailStore
         Dim Came As Date = If(Summary.Received = Date.MinValue, Date.Now, Summary.Received)
         Dim Box As String = Folder(Basket)
         ' Drafts and Outbox stay flat; other baskets file under year and month folders.
-        Dim Sub_ As String = If(Basket = MailBasket.Drafts OrElse Basket = MailBasket.Outbox,
+        Dim MonthFolder As String = If(Basket = MailBasket.Drafts OrElse Basket = MailBasket.Outbox,
             "", System.IO.Path.Combine(Came.ToString("yyyy"), Came.ToString("MM")))
         Dim Stamp As String = Came.ToString("yyyy-MM-dd HHmm")
         Dim Tag As String = "[" & Left_(Print, PrintInName) & "]"
@@ -53,14 +53,14 @@ Public NotInheritable Class MailStore
         ' subject, then the sender too. A name over 110 characters is cut before its tag, so the
         ' tag always stays.
         For Each Attempt As String In New String() {Join_(Stamp, Who, What, Tag), Join_(Stamp, Who, "", Tag), Join_(Stamp, "", "", Tag)}
-            Dim Base As String = System.IO.Path.Combine(Box, Sub_, Left_(Attempt.Substring(0, Attempt.Length - Tag.Length), LongestBase - Tag.Length - 1) & " " & Tag & Suffix)
-            Dim Long_ As String
+            Dim Base As String = System.IO.Path.Combine(Box, MonthFolder, Left_(Attempt.Substring(0, Attempt.Length - Tag.Length), LongestBase - Tag.Length - 1) & " " & Tag & Suffix)
+            Dim FullPath As String
             Try
-                Long_ = System.IO.Path.Combine(Root, Base)
+                FullPath = System.IO.Path.Combine(Root, Base)
             Catch ex As Exception
                 Continue For
             End Try
-            If Long_.Length <= LongestPath Then Return Base
+            If FullPath.Length <= LongestPath Then Return Base
         Next
         ' Last resort: no year and month folders, and the length is not checked.
         Return System.IO.Path.Combine(Box, Stamp & " " & Tag & Suffix)

@@ -4,7 +4,7 @@ Imports System.IO
 ''' <summary>
 ''' Shows one selected document.
 ''' 
-''' Pictures show through AlbumArt.[In] (a file, or the folder's cover art) and
+''' Pictures show through AlbumArt.In_ (a file, or the folder's cover art) and
 ''' the catalogue's own Pictures function, so a picture the catalogue holds in
 ''' the database previews just as well.
 ''' Anything that has no picture falls to an Unavailable notice, as does
@@ -189,7 +189,7 @@ Public Class PreviewBox
         Dim Number As Integer = Asked
         ' The thumbnail size asked for is the control's shorter side, kept between 64 and 512:
         ' 260x260 asks 260, 40x300 asks 64, 900x700 asks 512.
-        Dim Byte_ = Math.Max(64, Math.Min(512, Math.Min(Width, Height)))
+        Dim ThumbSize = Math.Max(64, Math.Min(512, Math.Min(Width, Height)))
 
         ' Words, if it asks for words.
         ' Else, a picture.
@@ -221,7 +221,7 @@ Public Class PreviewBox
                      Dim holding As Image = Nothing
                      If CatalogueHolds IsNot Nothing Then
                          Try
-                             Dim File = CatalogueHolds(Source, Byte_)
+                             Dim File = CatalogueHolds(Source, ThumbSize)
                              ' The catalogue's image is copied into a new Bitmap, so this control
                              ' owns and disposes its own picture and never disposes the one the
                              ' catalogue handed over.
@@ -230,7 +230,7 @@ Public Class PreviewBox
                              holding = Nothing
                          End Try
                      Else
-                         holding = Thumbnails.Of_(Source, Byte_, False)
+                         holding = Thumbnails.Of_(Source, ThumbSize, False)
                      End If
 
                      Try
@@ -276,11 +276,11 @@ Public Class PreviewBox
             ' characters are returned.
             Using ShowFile As New StreamReader(FullPath, True)
                 Dim HeadRoom As Char() = New Char(TextRoom - 1) {}
-                Dim Read_ = ShowFile.Read(HeadRoom, 0, HeadRoom.Length)
+                Dim CharsRead = ShowFile.Read(HeadRoom, 0, HeadRoom.Length)
                 ' An empty file and an unreadable one still give non-empty words, so a text
                 ' document shows a notice on the page rather than Unavailable.
-                If Read_ <= 0 Then Return "(empty)"
-                Return New String(HeadRoom, 0, Read_)
+                If CharsRead <= 0 Then Return "(empty)"
+                Return New String(HeadRoom, 0, CharsRead)
             End Using
         Catch ex As Exception
             Return "(could not be read)"

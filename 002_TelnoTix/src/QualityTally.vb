@@ -287,10 +287,10 @@ Public Class QualityTally
         ToList
       If ImageFiles.Count = 0 Then Return Nothing
       Dim Best As IO.FileInfo = Nothing
-      For Each PickMe In CoverNames
+      For Each CoverName In CoverNames
         ' CoverNames order wins over directory order, so "cover" is taken over "front" wherever
         ' each appears in the listing.
-        Best = ImageFiles.FirstOrDefault(Function(F) String.Equals(IO.Path.GetFileNameWithoutExtension(F.Name), PickMe, StringComparison.OrdinalIgnoreCase))
+        Best = ImageFiles.FirstOrDefault(Function(F) String.Equals(IO.Path.GetFileNameWithoutExtension(F.Name), CoverName, StringComparison.OrdinalIgnoreCase))
         If Best IsNot Nothing Then Exit For
       Next
       ' If none are found in preference order, just take the largest image:
