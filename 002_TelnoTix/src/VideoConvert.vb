@@ -66,7 +66,7 @@ Public NotInheritable Class VideoConvert
             Hiding(0) = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles), "ffmpeg")
             Hiding(1) = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles), "ffmpeg", "bin")
             Hiding(2) = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Zenratro", "ffmpeg")
-            Hiding(3) = "C:\\ffmpeg\\bin"
+            Hiding(3) = "C:\ffmpeg\bin"
             For Each E In Hiding
                 Dim PossiblyInThere As String = IO.Path.Combine(E, Name)
                 If IO.File.Exists(PossiblyInThere) Then Return PossiblyInThere

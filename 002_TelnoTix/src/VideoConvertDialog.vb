@@ -34,8 +34,8 @@ Public Class VideoConvertDialog : Inherits Form
 
     '--- STREAMS ---
     If Told IsNot Nothing Then
-      For Each Something As VideoConvert.Stream_ In Told.Streams
-        Streams.Items.Add(Something.Kind.ToString & ": " & Something.ToString)
+      For Each Stream As VideoConvert.Stream_ In Told.Streams
+        Streams.Items.Add(Stream.Kind.ToString & ": " & Stream.ToString)
       Next
     End If
     Streams.Anchor = AnchorStyles.Left Or AnchorStyles.Right
@@ -78,21 +78,21 @@ Public Class VideoConvertDialog : Inherits Form
     ' item.
     Kept.DisplayMember = ""
     Kept.Anchor = AnchorStyles.Left Or AnchorStyles.Right
-    Dim Ours As New TableLayoutPanel With {.ColumnCount = 2, .AutoSize = True, .Anchor = AnchorStyles.Left Or AnchorStyles.Right,
+    Dim SubtitleGrid As New TableLayoutPanel With {.ColumnCount = 2, .AutoSize = True, .Anchor = AnchorStyles.Left Or AnchorStyles.Right,
                                            .Margin = New Padding(0)}
-    Ours.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100.0F))
-    Ours.ColumnStyles.Add(New ColumnStyle(SizeType.AutoSize))
-    Dim Some As New FlowLayoutPanel With {.FlowDirection = FlowDirection.TopDown, .AutoSize = True, .Margin = New Padding(0), .WrapContents = False}
-    Some.Controls.Add(TakeOut)
-    Some.Controls.Add(Rename)
-    Ours.Controls.Add(Kept, 0, 0)
-    Ours.Controls.Add(Some, 1, 0)
-    Ours.Controls.Add(Added, 0, 1)
-    Ours.Controls.Add(AddOne, 1, 1)
+    SubtitleGrid.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100.0F))
+    SubtitleGrid.ColumnStyles.Add(New ColumnStyle(SizeType.AutoSize))
+    Dim SubtitleButtons As New FlowLayoutPanel With {.FlowDirection = FlowDirection.TopDown, .AutoSize = True, .Margin = New Padding(0), .WrapContents = False}
+    SubtitleButtons.Controls.Add(TakeOut)
+    SubtitleButtons.Controls.Add(Rename)
+    SubtitleGrid.Controls.Add(Kept, 0, 0)
+    SubtitleGrid.Controls.Add(SubtitleButtons, 1, 0)
+    SubtitleGrid.Controls.Add(Added, 0, 1)
+    SubtitleGrid.Controls.Add(AddOne, 1, 1)
     Added.Anchor = AnchorStyles.Left Or AnchorStyles.Right
-    Some.Anchor = AnchorStyles.Top
+    SubtitleButtons.Anchor = AnchorStyles.Top
     AddOne.Anchor = AnchorStyles.Top
-    Put(Grid, Row, "Subtitles:", Ours)
+    Put(Grid, Row, "Subtitles:", SubtitleGrid)
     If Kept.Items.Count = 0 Then
       TakeOut.Enabled = False
       ' This placeholder is a String, not a Stream_. OfType in Asked and Extracted skips it, and
@@ -143,7 +143,7 @@ Public Class VideoConvertDialog : Inherits Form
     AddHandler Go.Click, Sub() Went()
     AddHandler Leave.Click, Sub() Left_()
 
-    ' Wrapper.SelectedItem was set at 51, before the handlers were attached. These calls set the
+    ' Wrapper.SelectedItem was set above, before the handlers were attached. These calls set the
     ' first file name and the enabled states by hand.
     WrapperChanged()
     Modes()
@@ -252,20 +252,20 @@ Public Class VideoConvertDialog : Inherits Form
     ' An empty or illegal name in the box leaves the dialog at its own folder and name.
     Dim Folder As String = "", FileName As String = ""
     Try : Folder = System.IO.Path.GetDirectoryName(Where.Text) : FileName = System.IO.Path.GetFileName(Where.Text) : Catch ex As Exception : End Try
-    Using Where_ As New SaveFileDialog With
+    Using SaveDialog As New SaveFileDialog With
           {.Title = "Convert to", .InitialDirectory = Folder,
            .FileName = FileName,
            .Filter = String.Join("|", VideoConvert.Containers.Select(Function(C As VideoConvert.Container) C.Caption & "|*" & C.Extension)),
            .OverwritePrompt = False}
       ' FilterIndex is 1-based. The filter was built in Containers order, so IndexOf + 1 selects
       ' the matching entry.
-      If Chosen IsNot Nothing Then Where_.FilterIndex = VideoConvert.Containers.IndexOf(Chosen) + 1
-      If Where_.ShowDialog(Me) <> DialogResult.OK Then Return
+      If Chosen IsNot Nothing Then SaveDialog.FilterIndex = VideoConvert.Containers.IndexOf(Chosen) + 1
+      If SaveDialog.ShowDialog(Me) <> DialogResult.OK Then Return
 
       NameFollows = False
-      Where.Text = Where_.FileName
-      Dim Goes As VideoConvert.Container = VideoConvert.ContainerOf(Where_.FileName)
-      ' NameFollows was set to False at 251, before this line fires WrapperChanged, so the new
+      Where.Text = SaveDialog.FileName
+      Dim Goes As VideoConvert.Container = VideoConvert.ContainerOf(SaveDialog.FileName)
+      ' NameFollows was set to False above, before this line fires WrapperChanged, so the new
       ' wrapper does not overwrite the file name just chosen.
       If Goes IsNot Nothing Then Wrapper.SelectedItem = Goes
     End Using
@@ -287,12 +287,12 @@ Public Class VideoConvertDialog : Inherits Form
       If e.Data Is Nothing OrElse Not e.Data.GetDataPresent(DataFormats.FileDrop) Then Return Files
       Dim Given As String() = TryCast(e.Data.GetData(DataFormats.FileDrop), String())
       If Given Is Nothing Then Return Files
-      For Each FileNamehere As String In Given
-        Dim Extension As String = System.IO.Path.GetExtension(FileNamehere).ToLowerInvariant
+      For Each FileName As String In Given
+        Dim Extension As String = System.IO.Path.GetExtension(FileName).ToLowerInvariant
         ' The comparison is on the lowercased extension. A drop also takes .sub, which the Add
         ' dialog's filter does not list.
         If Extension = ".srt" OrElse Extension = ".ass" OrElse Extension = ".ssa" OrElse Extension = ".vtt" OrElse Extension = ".sub" Then
-          If System.IO.File.Exists(FileNamehere) Then Files.Add(FileNamehere)
+          If System.IO.File.Exists(FileName) Then Files.Add(FileName)
         End If
       Next
     Catch ex As Exception
@@ -360,15 +360,15 @@ Public Class VideoConvertDialog : Inherits Form
     ' empty.
     Dim Before As String = If(Spot.Title <> "", Spot.Title, Languages.Named(Spot.Language))
     Dim About As String = Spot.ToString
-    Dim Name_ As String = NameBox.Ask(Me, About, Before)
-    If Name_ Is Nothing Then Return
+    Dim NewName As String = NameBox.Ask(Me, About, Before)
+    If NewName Is Nothing Then Return
 
     ' Keyed by stream Index, so a later rename of the same stream replaces the earlier one.
-    Renamed(Spot.Index) = Name_
-    Spot.Title = Name_
+    Renamed(Spot.Index) = NewName
+    Spot.Title = NewName
     ' A name that matches a known language also sets the language. Any other name leaves the
     ' language as it was.
-    Dim Code As String = Languages.CodeOf(Name_)
+    Dim Code As String = Languages.CodeOf(NewName)
     If Code <> "" Then Spot.Language = Code
 
     ' Put the item back in the list box, otherwise it keeps showing the original title
@@ -443,8 +443,8 @@ Public Class VideoConvertDialog : Inherits Form
 
       Dim Grid As New TableLayoutPanel With {.Dock = DockStyle.Fill, .Padding = New Padding(12), .ColumnCount = 1, .RowCount = 3}
       Grid.Controls.Add(New Label With {.Text = About, .AutoSize = True, .AutoEllipsis = True, .Width = 270}, 0, 0)
-      For Each Name_ As String In Languages.Names
-        Choice.Items.Add(Name_)
+      For Each LanguageName As String In Languages.Names
+        Choice.Items.Add(LanguageName)
       Next
       Choice.Text = Prefilled
       Grid.Controls.Add(Choice, 0, 1)
@@ -528,7 +528,7 @@ Public Class VideoConvertDialog : Inherits Form
 
     ' Execution resumes here on the UI thread, but the form may already be disposed.
     If Not IsDisposed Then
-      ' Working must be cleared before Close at 493, or OnFormClosing would see a run in progress,
+      ' Working must be cleared before the Close below, or OnFormClosing would see a run in progress,
       ' cancel the close and keep the dialog open.
       Working = Nothing
       Leave.Text = "Cancel"
