@@ -117,7 +117,7 @@ Public Module Extensions
 
                 Dim header(6) As Byte
                 Dim samplingRate As Integer = 0
-                Dim frames As Long = 0
+                Dim samples As Long = 0
                 Dim bytes As Long = 0
                 ' The walk ends at the first short read or missing sync word, such as trailing tag
                 ' data.
@@ -141,17 +141,17 @@ Public Module Extensions
                     ' stops.
                     If length < header.Length Then Exit Do
 
-                    ' frames counts samples: 1024 per raw data block, with the block count minus
+                    ' Each frame holds 1024 samples per raw data block, with the block count minus
                     ' one held in the low two bits.
-                    frames += 1024 * ((header(6) And 3) + 1)
+                    samples += 1024 * ((header(6) And 3) + 1)
                     bytes += length
                     pos += length
                 Loop
 
-                If samplingRate = 0 OrElse frames = 0 Then Return 0
+                If samplingRate = 0 OrElse samples = 0 Then Return 0
                 ' Long arithmetic avoids overflow. For example, 100 frames of 400 bytes at 44100
                 ' Hz give 320000 * 44100 \ 102400 = 137812, then \ 1000 = 137 kbps.
-                Return CInt(bytes * 8 * samplingRate \ frames \ 1000)
+                Return CInt(bytes * 8 * samplingRate \ samples \ 1000)
             End Using
         Catch ex As Exception
             Return 0
