@@ -236,29 +236,27 @@ Public Class NormalizeJob
                 Report.Report(New JobUpdate With {.Kind = JobUpdate.Kinds.AlbumFinished, .Index = Index,
                                                   .Total = Albums.Count, .Result = Skipped})
             Else
-                Dim Album2 = Album
-
                 ' The outcome is written onto the album, and the SCAN line below reads it.
-                DecideCompilation(Album2)
+                DecideCompilation(Album)
 
                 ' An album whose audio was fixed was started with its cover just
                 ' above -- only its progress is reset here. Any other album is
                 ' started now.
                 If Fixes Is Nothing Then
                     Report.Report(New JobUpdate With {.Kind = JobUpdate.Kinds.AlbumStarted, .Index = Index,
-                                                      .Total = Albums.Count, .Album = Album2, .Cover = CoverArt.Find(Album2)})
+                                                      .Total = Albums.Count, .Album = Album, .Cover = CoverArt.Find(Album)})
                 Else
                     ' An album whose audio was fixed already ended its fix pass at full progress,
                     ' so the bar is set back to zero for the scan.
-                    Report.Report(New JobUpdate With {.Kind = JobUpdate.Kinds.AlbumProgress, .Album = Album2,
+                    Report.Report(New JobUpdate With {.Kind = JobUpdate.Kinds.AlbumProgress, .Album = Album,
                                                       .BytesDone = 0})
                 End If
 
-                WriteLog("SCAN: " & Album2.Folder & If(Album2.IsCompilation, "  [compilation: " & Album2.CompilationReason & "]", ""))
+                WriteLog("SCAN: " & Album.Folder & If(Album.IsCompilation, "  [compilation: " & Album.CompilationReason & "]", ""))
                 ' Progress is reported as rsgain reports bytes, for the album being scanned.
-                Dim Result = Tool.ScanAlbum(Album2, Options,
+                Dim Result = Tool.ScanAlbum(Album, Options,
                                             Sub(Bytes) Report.Report(New JobUpdate With {.Kind = JobUpdate.Kinds.AlbumProgress,
-                                                                                         .Album = Album2, .BytesDone = Bytes}), Token)
+                                                                                         .Album = Album, .BytesDone = Bytes}), Token)
 
                 If Fixes IsNot Nothing Then Result.Fixes.AddRange(Fixes)
                 Result.Quality = QualityNote
@@ -271,28 +269,28 @@ Public Class NormalizeJob
                     Case AlbumOutcome.Scanned, AlbumOutcome.TagsRemoved, AlbumOutcome.Fixed
                         Summary.Scanned += 1
 
-                        If Album2.IsCompilation Then
+                        If Album.IsCompilation Then
                             ' A compilation has no album gain, so the spread of the track gains is
                             ' logged instead.
-                            WriteLog($"OK: {Album2.Folder}  track gains {Result.TrackGains.Min:0.00} to {Result.TrackGains.Max:0.00} dB  tracks={Result.TracksScanned}  (compilation, no album gain)")
+                            WriteLog($"OK: {Album.Folder}  track gains {Result.TrackGains.Min:0.00} to {Result.TrackGains.Max:0.00} dB  tracks={Result.TracksScanned}  (compilation, no album gain)")
                         Else
-                            WriteLog($"OK: {Album2.Folder}  gain={Result.Gain:0.00} dB  loudness={Result.Loudness:0.00} LUFS  tracks={Result.TracksScanned}{If(Result.ClipAdjusted, "  (clip-adjusted)", "")}")
+                            WriteLog($"OK: {Album.Folder}  gain={Result.Gain:0.00} dB  loudness={Result.Loudness:0.00} LUFS  tracks={Result.TracksScanned}{If(Result.ClipAdjusted, "  (clip-adjusted)", "")}")
                         End If
                     Case AlbumOutcome.ScannedWithWarnings
                         Summary.Scanned += 1
                         Summary.Problems += 1
                         Summary.Failures.Add(Result)
-                        WriteLog($"OK with warnings: {Album2.Folder}  gain={Result.Gain:0.00} dB  tracks={Result.TracksScanned}")
+                        WriteLog($"OK with warnings: {Album.Folder}  gain={Result.Gain:0.00} dB  tracks={Result.TracksScanned}")
                         For Each W In Result.Warnings
                             WriteLog("    " & W)
                         Next
                     Case AlbumOutcome.AlreadyTagged
                         Summary.AlreadyTagged += 1
-                        WriteLog($"SKIP: {Album2.Folder}  (already tagged, {Result.TracksSkipped} tracks)")
+                        WriteLog($"SKIP: {Album.Folder}  (already tagged, {Result.TracksSkipped} tracks)")
                     Case AlbumOutcome.Failed
                         Summary.Problems += 1
                         Summary.Failures.Add(Result)
-                        WriteLog($"FAILED: {Album2.Folder}  exit={Result.ExitCode}")
+                        WriteLog($"FAILED: {Album.Folder}  exit={Result.ExitCode}")
                         For Each W In Result.Warnings
                             WriteLog("    " & W)
                         Next
@@ -442,7 +440,7 @@ Public Class NormalizeJob
         If Looks Is Nothing Then Return Nothing
 
         Dim Folders As New Dictionary(Of String, QualityTally)(StringComparer.OrdinalIgnoreCase)
-        Dim Album2 As New QualityTally
+        Dim AlbumTally As New QualityTally
 
         For Each T In Looks
             ' Tracks with no readable bitrate are left out, so a folder where none can be read
@@ -454,7 +452,7 @@ Public Class NormalizeJob
 
                 If Not Folders.ContainsKey(Folder) Then Folders(Folder) = New QualityTally
                 Folders(Folder).AddBitrate(T.Bitrate)
-                Album2.AddBitrate(T.Bitrate)
+                AlbumTally.AddBitrate(T.Bitrate)
             End If
         Next
 
@@ -471,7 +469,7 @@ Public Class NormalizeJob
         Next
 
         ' Nothing when no track had a usable bitrate, so no quality note is shown for the album.
-        Return If(Album2.Total > 0, Album2.ToString(), Nothing)
+        Return If(AlbumTally.Total > 0, AlbumTally.ToString(), Nothing)
     End Function
 
     ''' <summary>
@@ -492,15 +490,13 @@ Public Class NormalizeJob
             Dim F = Folder
 
             Do While F IsNot Nothing
-                Dim F2 = F
-
-                Through.Add(F2)
+                Through.Add(F)
                 ' Trailing separators are trimmed on both sides, so a root given as "D:\Music\"
                 ' still matches "D:\Music". A folder under no root climbs until
                 ' Path.GetDirectoryName returns Nothing at the drive root.
-                If Roots.Any(Function(R) String.Equals(R.TrimEnd(Path.DirectorySeparatorChar), F2.TrimEnd(Path.DirectorySeparatorChar), StringComparison.OrdinalIgnoreCase)) Then Exit Do
+                If Roots.Any(Function(R) String.Equals(R.TrimEnd(Path.DirectorySeparatorChar), F.TrimEnd(Path.DirectorySeparatorChar), StringComparison.OrdinalIgnoreCase)) Then Exit Do
 
-                F = Path.GetDirectoryName(F2)
+                F = Path.GetDirectoryName(F)
             Loop
         Next
 
@@ -573,11 +569,11 @@ Public Class NormalizeJob
         Try
             Directory.CreateDirectory(LogFolder)
 
-            Dim Path2 = Path.Combine(LogFolder, "Music Minder " & Started.ToString("yyyy-MM-dd HHmmss") & ".log")
+            Dim LogPath = Path.Combine(LogFolder, "Music Minder " & Started.ToString("yyyy-MM-dd HHmmss") & ".log")
 
             ' UTF-8 without a byte order mark, so it opens cleanly in any viewer.
-            Log = New StreamWriter(Path2, False, New UTF8Encoding(False)) With {.AutoFlush = True}
-            Summary.LogPath = Path2
+            Log = New StreamWriter(LogPath, False, New UTF8Encoding(False)) With {.AutoFlush = True}
+            Summary.LogPath = LogPath
         Catch Ex As Exception
             ' Log stays Nothing, so every WriteLog returns at once for this run.
             Log = Nothing
