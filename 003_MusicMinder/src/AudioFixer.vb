@@ -78,7 +78,7 @@ Public Class AudioFixer
             ' TailPad seconds of the trailing silence are kept. For example, 3.0 s of tail
             ' with a 1.0 s pad gives a 2.0 s cut.
             Dim TrailCut = Math.Max(0, R.TrailingSilence - TailPad)
-            Dim CanTrim = StripSilence AndAlso AllowTrim <> False AndAlso (R.LeadingSilence >= MinimumTrim OrElse TrailCut >= MinimumTrim)
+            Dim CanTrim = StripSilence AndAlso AllowTrim AndAlso (R.LeadingSilence >= MinimumTrim OrElse TrailCut >= MinimumTrim)
 
             ' Callers pass AllowTrim False for classical albums. The note is written only when
             ' a cut would otherwise have happened.
@@ -146,9 +146,9 @@ Public Class AudioFixer
 
         Dim Result = Tool.Run({"-i", FullPath, "-vn", "-af", Filter, "-f", "null", "-"}, Nothing, Token)
 
-        If Result.Item1 <> 0 Then Throw New Exception("ffmpeg could not read it")
+        If Result.ExitCode <> 0 Then Throw New Exception("ffmpeg could not read it")
 
-        Dim Output As String = Result.Item2
+        Dim Output As String = Result.Output
 
         Dim Stream = StreamLine.Match(Output)
 
@@ -205,10 +205,10 @@ Public Class AudioFixer
             ' This is the side signal (L−R)/2. Identical channels make it near silent.
             Dim CentreResult = Tool.Run({"-i", FullPath, "-vn", "-af", "pan=mono|c0=0.5*c0-0.5*c1,volumedetect", "-f", "null", "-"}, Nothing, Token)
 
-            If CentreResult.Item1 = 0 Then
+            If CentreResult.ExitCode = 0 Then
 
-                Dim CentreMean = ParseDb(MeanVolume, CentreResult.Item2)
-                Dim CentrePeak = ParseDb(MaxVolume, CentreResult.Item2)
+                Dim CentreMean = ParseDb(MeanVolume, CentreResult.Output)
+                Dim CentrePeak = ParseDb(MaxVolume, CentreResult.Output)
                 ' A track is mono when the side mean is at least 40 dB under the stereo mean
                 ' and the side peak is at or below -40 dB. For example, means of -18 and -70
                 ' with a peak of -50 pass. If this pass fails, IsMono stays False.
@@ -276,7 +276,7 @@ Public Class AudioFixer
         ' deletes the temp file and throws.
         Try
 
-            If Tool.Run(Args, Nothing, Token).Item1 <> 0 OrElse Not IO.File.Exists(TempPath) Then
+            If Tool.Run(Args, Nothing, Token).ExitCode <> 0 OrElse Not IO.File.Exists(TempPath) Then
 
                 Try
                     IO.File.Delete(TempPath)
@@ -295,7 +295,7 @@ Public Class AudioFixer
             End If
 
             ' The result is fully decoded once before it may replace the original.
-            If Tool.Run({"-i", TempPath, "-vn", "-f", "null", "-"}, Nothing, Token).Item1 <> 0 Then
+            If Tool.Run({"-i", TempPath, "-vn", "-f", "null", "-"}, Nothing, Token).ExitCode <> 0 Then
 
                 IO.File.Delete(TempPath)
                 Throw New Exception("the result would not play")
@@ -340,9 +340,9 @@ Public Class AudioFixer
                 Dim Big = LosslessCodecs(Ext) = "pcm_be"
                 Dim Bits = "pcm_s16" & If(Big, "be", "le")
 
-                If Probe.Item2.Contains("pcm_s24") Then Bits = "pcm_s24" & If(Big, "be", "le")
-                If Probe.Item2.Contains("pcm_s32") Then Bits = "pcm_s32" & If(Big, "be", "le")
-                If Probe.Item2.Contains("pcm_f32") Then Bits = "pcm_f32" & If(Big, "be", "le")
+                If Probe.Output.Contains("pcm_s24") Then Bits = "pcm_s24" & If(Big, "be", "le")
+                If Probe.Output.Contains("pcm_s32") Then Bits = "pcm_s32" & If(Big, "be", "le")
+                If Probe.Output.Contains("pcm_f32") Then Bits = "pcm_f32" & If(Big, "be", "le")
 
                 Return {"-c:a", Bits}
 

@@ -68,11 +68,11 @@ Public Module DropPreview
                 Next
                 ' Sorting makes the breadth-first order, and so the chosen cover, the same on
                 ' every run.
-                For Each Sub1 As IO.DirectoryInfo In Dir.GetDirectories().
+                For Each Subfolder As IO.DirectoryInfo In Dir.GetDirectories().
                         OrderBy(Function(ByVal D As IO.DirectoryInfo) D.Name, StringComparer.OrdinalIgnoreCase)
                     ' Links and junctions are not followed, so a looping link cannot refill the
                     ' queue and the search stays inside the real tree.
-                    If (Sub1.Attributes And IO.FileAttributes.ReparsePoint) = 0 Then Queue.Enqueue(Sub1.FullName)
+                    If (Subfolder.Attributes And IO.FileAttributes.ReparsePoint) = 0 Then Queue.Enqueue(Subfolder.FullName)
                 Next
             Catch Ex As Exception
                 ' Unreadable folder — keep looking.
@@ -87,9 +87,9 @@ Public Module DropPreview
         Dim Lines As New List(Of String)
         Try
             Dim Dir As New System.IO.DirectoryInfo(Folder)
-            For Each Sub1 As IO.DirectoryInfo In
+            For Each Subfolder As IO.DirectoryInfo In
                     Dir.GetDirectories().OrderBy(Function(ByVal X As IO.DirectoryInfo) X.Name, StringComparer.OrdinalIgnoreCase)
-                Lines.Add(Sub1.Name & "\")
+                Lines.Add(Subfolder.Name & "\")
                 ' Max counts folders and files together. With a Max of zero or less, one entry is
                 ' still returned.
                 If Lines.Count >= Max Then Return Lines

@@ -96,16 +96,16 @@ Public Class Frame
         Dim Fetched = Await Ffmpeg.DownloadAsync(New Progress(Of String)(Sub(Text) StatusLabel.Text = Text), Threading.CancellationToken.None)
         Fetching = False
         BrowseButton.Enabled = True
-        ' A missing tool means failure. Item2 carries the message whether or not the download
+        ' A missing tool means failure. Outcome carries the message whether or not the download
         ' worked.
-        If Fetched.Item1 Is Nothing Then
-            ShowIdleStatus(Fetched.Item2)
+        If Fetched.Ffmpeg Is Nothing Then
+            ShowIdleStatus(Fetched.Outcome)
             UpdateStartButton()
-            MessageBox.Show(Me, Fetched.Item2, "Music Minder", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            MessageBox.Show(Me, Fetched.Outcome, "Music Minder", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Return False
         End If
-        Audio = Fetched.Item1
-        ShowIdleStatus(Fetched.Item2)
+        Audio = Fetched.Ffmpeg
+        ShowIdleStatus(Fetched.Outcome)
         UpdateStartButton()
         Return True
     End Function
@@ -246,8 +246,8 @@ Public Class Frame
         PreserveDatesBox.Checked = Options.PreserveDates
         ' The range is set before Value because a NumericUpDown throws when Value is outside
         ' Minimum to Maximum. A stored loudness must lie between -30 and -5.
-        TargetLoudness.Minimum = -30
-        TargetLoudness.Maximum = -5
+        TargetLoudness.Minimum = ScanOptions.MinLoudness
+        TargetLoudness.Maximum = ScanOptions.MaxLoudness
         TargetLoudness.Value = Options.TargetLoudness
         Select Case Options.Compilations
             Case CompilationHandling.NoneAreCompilations : NoCompilationsRadio.Checked = True
