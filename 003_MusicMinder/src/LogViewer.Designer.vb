@@ -1,7 +1,7 @@
 Partial Class LogViewer
     Inherits Form
 
-    Private ReadOnly Text_ As New TextBox
+    Private ReadOnly LogText As New TextBox
     Private ReadOnly CopyButton As New Button
     Private ReadOnly CloseButton As New Button
     Private ReadOnly PathLabel As New Label

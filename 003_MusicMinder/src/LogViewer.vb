@@ -23,7 +23,7 @@ Public Class LogViewer
             .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
         End With
 
-        With Text_
+        With LogText
             .Multiline = True
             .ReadOnly = True
             .ScrollBars = ScrollBars.Both
@@ -55,22 +55,22 @@ Public Class LogViewer
         End With
         CancelButton = CloseButton
 
-        Controls.AddRange({PathLabel, Text_, CopyButton, CloseButton})
+        Controls.AddRange({PathLabel, LogText, CopyButton, CloseButton})
 
         ' A missing or locked log shows the error text, so the window still opens.
         Try
-            Text_.Text = IO.File.ReadAllText(LogPath)
+            LogText.Text = IO.File.ReadAllText(LogPath)
         Catch ex As Exception
-            Text_.Text = "The log could not be read: " & ex.Message
+            LogText.Text = "The log could not be read: " & ex.Message
         End Try
         ' Places the caret at the end so the newest log lines are in view.
-        Text_.SelectionStart = Text_.TextLength
-        Text_.ScrollToCaret()
+        LogText.SelectionStart = LogText.TextLength
+        LogText.ScrollToCaret()
     End Sub
 
     Private Sub OnCopy()
         ' Clipboard.SetText rejects empty text, so an empty log copies nothing.
-        If Text_.TextLength > 0 Then Clipboard.SetText(Text_.Text)
+        If LogText.TextLength > 0 Then Clipboard.SetText(LogText.Text)
     End Sub
 
 End Class
