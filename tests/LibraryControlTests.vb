@@ -39,19 +39,37 @@ Public Class LibraryControlTests
     Public Sub ListBuilderMovesItems()
         Using Host As New Form, Builder As New ListBuilder
             Host.Controls.Add(Builder)
+            Dim Part = Function(Name As String) GetType(ListBuilder).GetProperty(Name, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(Builder)
+            Dim Available = CType(Part("lst_Available"), ListBox)
+            Dim Mouse = Sub(Name As String, Where As Point) GetType(Control).GetMethod(Name, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).
+                            Invoke(Available, {New MouseEventArgs(MouseButtons.Left, 1, Where.X, Where.Y, 0)})
+
+            ' Before Show the lists have no window, so the drag call returns at once, as under Mono it
+            ' can before the drop is handled: outside text dropped then removes nothing, and the drag's
+            ' own item dropped then leaves its list.
+            Builder.SetLists({"Blue", "Red"}, {})
+            Dim DropOnChosen = GetType(Control).GetMethod("OnDragDrop", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+            Mouse("OnMouseDown", Available.GetItemRectangle(0).Location + New Size(2, 2))
+            Mouse("OnMouseMove", Available.GetItemRectangle(0).Location + New Size(60, 2))
+            DropOnChosen.Invoke(Part("lst_Chosen"), {New DragEventArgs(New DataObject(DataFormats.Text, "Blue"), 0, 0, 0, DragDropEffects.Move, DragDropEffects.Move)})
+            Assert.Equal({"Blue", "Red"}, Builder.AvailableItems)
+            Mouse("OnMouseDown", Available.GetItemRectangle(0).Location + New Size(2, 2))
+            Mouse("OnMouseMove", Available.GetItemRectangle(0).Location + New Size(60, 2))
+            Dim Own As New DataObject(DataFormats.Text, "Blue")
+            Own.SetData("ListBuilderItem", True)
+            DropOnChosen.Invoke(Part("lst_Chosen"), {New DragEventArgs(Own, 0, 0, 0, DragDropEffects.Move, DragDropEffects.Move)})
+            Assert.Equal({"Red"}, Builder.AvailableItems)
+            Assert.Equal({"Blue", "Blue"}, Builder.ChosenItems)
+
             Host.Show()
             Builder.SetLists({"a", "b", "c"}, {"x"})
             Assert.Equal({"x"}, Builder.ChosenItems)
-            Dim Part = Function(Name As String) GetType(ListBuilder).GetProperty(Name, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(Builder)
-            CType(Part("lst_Available"), ListBox).SelectedItem = "b"
+            Available.SelectedItem = "b"
             CType(Part("cmd_MoveRight"), Button).PerformClick()
             Assert.Contains("b", Builder.ChosenItems)
             Assert.DoesNotContain("b", Builder.AvailableItems)
 
             ' A double-click moves the last item; a later press below the items and a move start no drag.
-            Dim Available = CType(Part("lst_Available"), ListBox)
-            Dim Mouse = Sub(Name As String, Where As Point) GetType(Control).GetMethod(Name, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).
-                            Invoke(Available, {New MouseEventArgs(MouseButtons.Left, 1, Where.X, Where.Y, 0)})
             Mouse("OnMouseDown", Available.GetItemRectangle(1).Location + New Size(2, 2))
             Available.SelectedIndex = 1
             GetType(Control).GetMethod("OnDoubleClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(Available, {EventArgs.Empty})

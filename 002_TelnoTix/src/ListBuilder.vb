@@ -135,11 +135,15 @@ Public Class ListBuilder
         _dragSourceList = _pressedList
         _pressedList = Nothing
 
-        ' DoDragDrop does not return until the drop ends, so the DragDrop handlers run inside this
-        ' call. A drag that is cancelled or dropped elsewhere runs neither, so the source is reset
-        ' here too, and a later drop from outside removes nothing.
-        _dragSourceList.DoDragDrop(_dragSourceList.Items(_pressedIndex).ToString(), DragDropEffects.Move)
-        _dragSourceList = Nothing
+        ' On Windows DoDragDrop does not return until the drop ends, so the DragDrop handlers run
+        ' inside this call. Under Mono it returns once the button is released, and on a busy machine
+        ' the drop is handled after it, so the drop handlers, not this call, forget the source. The
+        ' item also travels under DragFormatText. Text dropped from outside lacks it, so its drop
+        ' forgets a source that a cancelled drag, or one dropped elsewhere, left behind, and removes
+        ' nothing.
+        Dim Item As New DataObject(DataFormats.Text, _dragSourceList.Items(_pressedIndex).ToString())
+        Item.SetData(DragFormatText, True)
+        _dragSourceList.DoDragDrop(Item, DragDropEffects.Move)
     End Sub
 
     Private Sub lst_Available_DragEnter(Sender As Object, E As DragEventArgs) Handles lst_Available.DragEnter
@@ -156,6 +160,7 @@ Public Class ListBuilder
 
     Private Sub lst_Available_DragDrop(Sender As Object, E As DragEventArgs) Handles lst_Available.DragDrop
         Dim Payload As String = E.Data.GetData(DataFormats.Text).ToString()
+        If Not E.Data.GetDataPresent(DragFormatText) Then _dragSourceList = Nothing
 
         If _dragSourceList Is lst_Available Then Return
 
@@ -169,6 +174,7 @@ Public Class ListBuilder
 
     Private Sub lst_Chosen_DragDrop(Sender As Object, E As DragEventArgs) Handles lst_Chosen.DragDrop
         Dim Payload As String = E.Data.GetData(DataFormats.Text).ToString()
+        If Not E.Data.GetDataPresent(DragFormatText) Then _dragSourceList = Nothing
 
         ' E.X and E.Y are screen coordinates.
         Dim Pt As Point = lst_Chosen.PointToClient(New Point(E.X, E.Y))
